@@ -1300,6 +1300,19 @@ Public Class clsArchiOfficeHelper
         End If
 
     End Function
+    Public Shared Function gf_RecordExists(ByVal lt_tablename As String, ByVal ls_column As String, ByVal li_id As Guid) As Boolean
+        If gf_OpenArchiOfficeConnection() = True Then
+            Dim cmd As OleDbCommand
+            cmd = gf_GetCommand()
+            With cmd
+                .CommandText = "select count(*) from " & lt_tablename & " where " & ls_column & "=?"
+                .CommandType = CommandType.Text
+                .Transaction = Nothing
+                .Parameters.Add(New OleDbParameter).Value = li_id
+            End With
+            Return CInt(cmd.ExecuteScalar()) > 0
+        End If
+    End Function
     Public Shared Function gf_GetContactDetail(ByVal firstname As String, ByVal lastname As String, ByVal companyname As String, ByVal address As String, ByVal zip As String) As DataTable
         If gf_OpenArchiOfficeConnection() = True Then
             Dim cmd As OleDbCommand
