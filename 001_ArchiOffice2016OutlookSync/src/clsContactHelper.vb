@@ -27,6 +27,128 @@ Public Class clsContactHelper
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Opens the contact in Outlook: the Outlook contact that user_sync_contact records, merged with the
+    ''' database by modification date, or a new one filled from the database. Saving it writes it back
+    ''' through lf_ItemSaved, and user_sync_contact then links the two.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookContact(ByVal contact_id As Guid, ByVal lo_operation As Enm_Operation)
+        Try
+            Dim ldt_contact As DataTable = clsArchiOfficeHelper.gf_getContactByID(contact_id)
+            If ldt_contact.Rows.Count = 0 Then
+                OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs("No contact " & contact_id.ToString()))
+                Exit Sub
+            End If
+            go_AOContact = New Contact
+            gf_FillObjectProperties(go_AOContact, ldt_contact.Rows(0))
+            Dim lo_OutlookContacts As New List(Of Object)
+            go_ContactItem = lf_GetOutlookItemID(contact_id, Outlook.OlItemType.olContactItem, False, "")
+            gi_ItemType = If(go_ContactItem Is Nothing, enm_RecordType.NewRecord, enm_RecordType.EditedRecord)
+            If go_ContactItem IsNot Nothing Then lo_OutlookContacts.Add(go_ContactItem)
+            go_ContactItem = lf_GetMergeContact(go_AOContact, clsArchiOfficeHelper.gf_GetOutlookEntryID(contact_id, "user_sync_contact"), lo_OutlookContacts, True)
+            If go_ContactItem Is Nothing Then
+                OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs("No sync address for contact " & contact_id.ToString()))
+                Exit Sub
+            End If
+            Dim ls_oid As String = lf_GetOutlookID(go_ContactItem, contact_id.ToString())
+            lf_SetObjectProperties(go_ContactItem, "ArchiID", contact_id.ToString())
+            lf_SetObjectProperties(go_ContactItem, "OUTLOOKID", ls_oid)
+            go_ItemType = Outlook.OlItemType.olContactItem
+            go_DonotSaveItem = False
+            AddHandler go_ContactItem.Close, AddressOf lf_ItemClose
+            AddHandler go_ContactItem.Write, AddressOf lf_ItemSaved
+            go_ContactItem.Display(True)
+            RemoveHandler go_ContactItem.Close, AddressOf lf_ItemClose
+            RemoveHandler go_ContactItem.Write, AddressOf lf_ItemSaved
+            If Not go_DonotSaveItem AndAlso go_ContactItem.Saved Then
+                clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, contact_id, GlobalOlClientID, ls_oid, "user_sync_contact")
+            End If
+        Catch ex As Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs(ex.ToString()))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Merges the user's contacts changed since the last contact sync into Outlook, the later side
+    ''' winning field by field, and with TwoWaySync writes the contacts made in Outlook to the database.
+    ''' Contacts listed in sync_deleted_items are removed from Outlook first. The sync date moves on only
+    ''' when every contact went through.
+    ''' </summary>
+    Public Shared Function gf_SyncContacts(ByVal TwoWaySync As Boolean) As Boolean
+        Dim lb_allSynced As Boolean = True
+        Dim ld_syncStart As Date = Date.Now
+        gb_syncprocess = True
+        Try
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olContactItem)
+            Dim ld_lastSync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olContactItem)
+            Dim ls_AOContactIDs As String = lf_GetQuotedList(From lr As DataRow In clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_contact", GlobalUserID).Rows Select ls_id = lr("contact_id").ToString())
+            Dim ls_modifiedIDs As String() = Nothing, ls_outlookIDs As String() = Nothing
+            Dim ll_total As Long, ll_new As Long
+            Dim lo_newContacts As List(Of Outlook.ContactItem) = Nothing
+            clsOutlookHelper.gf_OutlookContactParameters(ls_modifiedIDs, ll_total, ll_new, ls_AOContactIDs, lo_newContacts, ls_outlookIDs, ld_lastSync)
+            Dim lo_OutlookContacts As List(Of Object) = (From lo_item As Object In gf_GetArchiFolder(Outlook.OlItemType.olContactItem).Items Select lo_item).ToList()
+            Dim ldt_contacts As DataTable = clsArchiOfficeHelper.gf_GetContacts(GlobalUserID, ld_lastSync, lf_GetQuotedList(ls_outlookIDs), lf_GetQuotedList(ls_modifiedIDs))
+            Dim li_counter As Integer = 1
+            For Each lr_contact As DataRow In ldt_contacts.Rows
+                AOOutlookSyncInPrograss.Invoke("syncing contacts", ldt_contacts.Rows.Count, li_counter)
+                li_counter += 1
+                Try
+                    Dim lo_AOContact As New Contact
+                    gf_FillObjectProperties(lo_AOContact, lr_contact)
+                    Dim lo_contact As Outlook.ContactItem = lf_GetMergeContact(lo_AOContact, clsArchiOfficeHelper.gf_GetOutlookEntryID(lo_AOContact.contact_id, "user_sync_contact"), lo_OutlookContacts, True)
+                    ' None means both sides already hold the same record.
+                    If lo_contact IsNot Nothing AndAlso go_RecordPr <> Enm_RecordPeriority.None Then
+                        lf_SaveSyncedContact(lo_contact, lo_AOContact)
+                    End If
+                Catch ex As Exception
+                    lb_allSynced = False
+                    OnAOOutlookErrorEvnt.Invoke("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString()))
+                End Try
+            Next
+            If TwoWaySync Then
+                Dim ldt_addressTypes As DataTable = clsArchiOfficeHelper.gf_GetContactPrefrenceValues("ADDRESSTYPE")
+                Dim lo_newList As List(Of Outlook.ContactItem) = lf_GetNewOutlookContactList(lo_newContacts, ls_AOContactIDs)
+                li_counter = 1
+                For Each lo_contact As Outlook.ContactItem In lo_newList
+                    AOOutlookSyncInPrograss.Invoke("adding new outlook contacts", lo_newList.Count, li_counter)
+                    li_counter += 1
+                    Try
+                        Dim lo_AOContact As New Contact
+                        lf_InitilizeAOContact(lo_contact, lo_AOContact, ldt_addressTypes)
+                        lf_SaveSyncedContact(lo_contact, lo_AOContact)
+                    Catch ex As Exception
+                        lb_allSynced = False
+                        OnAOOutlookErrorEvnt.Invoke("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString()))
+                    End Try
+                Next
+            End If
+            If lb_allSynced Then gf_SetLastSyncDate(Outlook.OlItemType.olContactItem, ld_syncStart)
+        Catch ex As Exception
+            lb_allSynced = False
+            OnAOOutlookErrorEvnt.Invoke("gf_SyncContacts", New AOOutlookErrArgs(ex.ToString()))
+        Finally
+            gb_syncprocess = False
+        End Try
+        Return lb_allSynced
+    End Function
+
+    ''' <summary>
+    ''' Stamps the database id and the sync id on the Outlook contact, saves both sides with the same
+    ''' modification time (so the next sync sees no change) and links them in user_sync_contact.
+    ''' </summary>
+    Private Shared Sub lf_SaveSyncedContact(ByVal lo_contact As Outlook.ContactItem, ByVal lo_AOContact As Contact)
+        Dim ls_oid As String = lf_GetOutlookID(lo_contact, lo_AOContact.contact_id.ToString())
+        lf_SetObjectProperties(lo_contact, "ArchiID", lo_AOContact.contact_id.ToString())
+        lf_SetObjectProperties(lo_contact, "OUTLOOKID", ls_oid)
+        lf_SetObjectProperties(lo_contact, "Type", "OLD")
+        lf_SetObjectProperties(lo_contact, "ArchiOS", "SAVE")
+        lo_contact.Save()
+        lo_AOContact.modify_date = lo_contact.LastModificationTime
+        lo_AOContact.MyState = BoState.Dirty
+        lo_AOContact.save()
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, lo_AOContact.contact_id, GlobalOlClientID, ls_oid, "user_sync_contact")
+    End Sub
+
     'Basic Information
     Private Shared Function lf_GetNewOutlookContactList(ByVal lo_contactlist As List(Of Outlook.ContactItem), ByVal ls_AOContactID As String) As List(Of Outlook.ContactItem)
         ' An Outlook contact counts as new when it has no "Type" user property, or when its
@@ -35,7 +157,7 @@ Public Class clsContactHelper
         Return (From lst In lo_contactlist Where lst.UserProperties("Type") Is Nothing _
             OrElse Not ls_AOContactID.Contains(lst.UserProperties("ArchiID").Value.ToString()) Select lst).ToList()
     End Function
-    Private Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
+    Friend Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
         ' Same rule as the contact list: no "Type" property, or an ArchiID not found as a
         ' substring of ls_AOEventID, marks the task as new.
         Return (From lst In lo_tasklist Where lst.UserProperties("Type") Is Nothing _
