@@ -635,7 +635,7 @@ Public Class clsAOGeneral
                     ElseIf go_Task.Recipients.Count = 1 Then
                         ' The single recipient is checked by name here but resolved by address in
                         ' the next call.
-                        If clsArchiOfficeHelper.gf_GetContactIDByName(go_Task.Recipients(1).Name) = 0 Then
+                        If clsArchiOfficeHelper.gf_GetContactIDByName(go_Task.Recipients(1).Name) = Guid.Empty Then
                             ls_ContactName = "<None>"
                         Else
                             ls_ContactName = clsArchiOfficeHelper.gf_GetContactNameByEmail(go_Task.Recipients(1).Address)
@@ -886,9 +886,9 @@ Public Class clsAOGeneral
                     ' Every item scanned must carry an OUTLOOKID property; an item without one
                     ' makes the query throw.
                     Dim lo_olCalItem As Object = (From ldr As Object In lo_olItems Where ldr.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
-                    ' When a given ID is not found in the calendar, the search moves on to the
-                    ' task folder.
-                    If Not String.IsNullOrEmpty(itemOutlookID) AndAlso lo_olCalItem Is Nothing Then
+                    ' When the ID is not found in the calendar, the search moves on to the task
+                    ' folder.
+                    If lo_olCalItem Is Nothing Then
                         ls_Ostoretype = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem)
                     Else
                         Return lo_olCalItem

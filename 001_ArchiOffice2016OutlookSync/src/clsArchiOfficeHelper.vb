@@ -1614,9 +1614,9 @@ Public Class clsArchiOfficeHelper
                 Else
                     duration = 0
                     If isreccurringevent Then
-                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,flag_repeating_event, event_recurrence_id,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,?,?,?,?,?,?,?,?)"
+                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,flag_repeating_event, event_recurrence_id,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,1,?,?,?,?,?,?,?)"
                     Else
-                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,?,?,?,?,?,?,?)"
+                        .CommandText = "insert into event(duration,event_id,description,name,event_type_id,start_time,end_time,start_datetime,end_datetime,create_date,event_date,ol_client_id,clc_assigned_contact,created_by_id,flag_progress_done,flag_all_day_event,clc_flag_outlook,modify_date,clc_project_number,clc_project_name,clc_project_name_full,project_id,event_type) values(?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,?,1,?,?,?,?,?,?)"
                     End If
                     If lb_alldayevent Then
                         duration = 24
@@ -1994,9 +1994,9 @@ Public Class clsArchiOfficeHelper
             cmd.ExecuteNonQuery()
         End If
     End Sub
-    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Integer
+    Public Shared Function gf_GetContactIDByName(ByVal ls_clc_user As String) As Guid
         If String.IsNullOrEmpty(ls_clc_user) Then
-            Return 0
+            Return Guid.Empty
         End If
         If gf_OpenArchiOfficeConnection() = True Then
             Dim cmd As OleDbCommand
@@ -2011,9 +2011,9 @@ Public Class clsArchiOfficeHelper
 
             result = cmd.ExecuteScalar
             If result Is Nothing Then
-                Return 0
+                Return Guid.Empty
             Else
-                Return CType(result, Integer)
+                Return CType(result, Guid)
             End If
         End If
     End Function

@@ -44,6 +44,240 @@ Public Class clsEventHelper : Inherits clsAOGeneral
 
 
     ''' <summary>
+    ''' Opens the event in Outlook: a to-do as a task, any other type as an appointment, a repeating
+    ''' one as its recurring series. An event already in Outlook opens as an edit, merged with the
+    ''' database by modification date. Saving writes it back through lf_ItemSaved, and
+    ''' user_sync_event then links the two.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookEvent(ByVal event_id As Integer, ByVal lo_operation As Enm_Operation)
+        Try
+            Dim ldt_event As DataTable = clsArchiOfficeHelper.gf_GetEventDetailByID(event_id)
+            If ldt_event.Rows.Count = 0 Then
+                OnAOOutlookErrorEvnt("gf_CreateOutlookEvent", New AOOutlookErrArgs("No event " & event_id.ToString))
+                Exit Sub
+            End If
+            Dim lo_item As Object = Nothing
+            If Not String.IsNullOrEmpty(clsArchiOfficeHelper.gf_GetOutlookEntryID(event_id, "user_sync_event")) Then
+                lo_item = lf_GetOutlookItemID(event_id, Outlook.OlItemType.olAppointmentItem)
+            End If
+            gi_ItemType = If(lo_item Is Nothing, enm_RecordType.NewRecord, enm_RecordType.EditedRecord)
+            lo_item = lf_GetMergeEvent(ldt_event.Rows(0), lo_item)
+            gi_ItemID = event_id
+            go_DonotSaveItem = False
+            If TypeOf lo_item Is TaskItem Then
+                go_ItemType = Outlook.OlItemType.olTaskItem
+                go_Task = lo_item
+                AddHandler go_Task.Close, AddressOf lf_ItemClose
+                AddHandler go_Task.Write, AddressOf lf_ItemSaved
+                go_Task.Display(True)
+                RemoveHandler go_Task.Close, AddressOf lf_ItemClose
+                RemoveHandler go_Task.Write, AddressOf lf_ItemSaved
+            Else
+                go_ItemType = Outlook.OlItemType.olAppointmentItem
+                go_Appointment = lo_item
+                AddHandler go_Appointment.Close, AddressOf lf_ItemClose
+                AddHandler go_Appointment.Write, AddressOf lf_ItemSaved
+                go_Appointment.Display(True)
+                RemoveHandler go_Appointment.Close, AddressOf lf_ItemClose
+                RemoveHandler go_Appointment.Write, AddressOf lf_ItemSaved
+            End If
+            If Not go_DonotSaveItem AndAlso lo_item.Saved Then
+                clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, event_id, GlobalOlClientID, lf_GetOutlookID(lo_item, event_id.ToString), "user_sync_event", True)
+            End If
+        Catch ex As System.Exception
+            OnAOOutlookErrorEvnt("gf_CreateOutlookEvent", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Brings the user's events changed since the last event sync into Outlook, merged by
+    ''' modification date, and with TwoWaySync writes the appointments and tasks made in Outlook, and
+    ''' the Outlook side of synced items that changed there later, to the database. Items listed in
+    ''' sync_deleted_items are removed from Outlook first. The sync date moves on only when every event
+    ''' went through.
+    ''' </summary>
+    Public Shared Function gf_SyncEvents(ByVal TwoWaySync As Boolean) As Boolean
+        Dim lb_allSynced As Boolean = True
+        Dim ld_syncStart As Date = Date.Now
+        gb_syncprocess = True
+        Try
+            gf_DeleteSyncDeletedItem(Outlook.OlItemType.olAppointmentItem)
+            GlobalUserContactID = clsArchiOfficeHelper.gf_GetContactIDByUserID(GlobalUserID)
+            Dim ld_lastSync As Date = gf_GetLastSyncDate(Outlook.OlItemType.olAppointmentItem)
+            ' Events already in Outlook, and those whose Outlook item changed since the last sync.
+            Dim lo_outlookItems As New List(Of Object)
+            lo_outlookItems.AddRange(From lo As Object In gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem).Items Select lo)
+            lo_outlookItems.AddRange(From lo As Object In gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items Select lo)
+            Dim ldt_synced As DataTable = clsArchiOfficeHelper.gf_GetSyncedRecords("user_sync_event", GlobalUserID)
+            Dim ls_inOutlook As New List(Of String), ls_changed As New List(Of String)
+            For Each lr_synced As DataRow In ldt_synced.Rows
+                Dim ls_oid As String = lr_synced("sync_id_outlook").ToString
+                If String.IsNullOrEmpty(ls_oid) Then Continue For
+                ls_inOutlook.Add(lr_synced("event_id").ToString)
+                If (From lo In lo_outlookItems Where lo.UserProperties("OUTLOOKID") IsNot Nothing AndAlso lo.UserProperties("OUTLOOKID").Value.ToString = ls_oid AndAlso lo.LastModificationTime >= ld_lastSync).Any Then
+                    ls_changed.Add(lr_synced("event_id").ToString)
+                End If
+            Next
+            Dim ldt_events As DataTable = clsArchiOfficeHelper.gf_GetEvents(ld_lastSync, GlobalUserID, String.Join(",", ls_inOutlook), String.Join(",", ls_changed))
+            Dim lo_series As New List(Of String)
+            Dim li_counter As Integer = 1
+            For Each lr_event As DataRow In ldt_events.Rows
+                AOOutlookSyncInPrograss.Invoke("syncing events", ldt_events.Rows.Count, li_counter)
+                li_counter += 1
+                Try
+                    ' A repeating event is one recurring series in Outlook.
+                    If Not IsDBNull(lr_event("event_recurrence_id")) Then
+                        If lo_series.Contains(lr_event("event_recurrence_id").ToString) Then Continue For
+                        lo_series.Add(lr_event("event_recurrence_id").ToString)
+                    End If
+                    Dim lo_item As Object = Nothing
+                    If Not String.IsNullOrEmpty(lr_event("sync_id_outlook").ToString) Then
+                        lo_item = clsOutlookHelper.gf_GetOutlookItemByUserProperitID(If(lf_GetEventType(lr_event("event_type_id").ToString) = gEventType.Todo, Outlook.OlItemType.olTaskItem, Outlook.OlItemType.olAppointmentItem), lr_event("sync_id_outlook").ToString)
+                    End If
+                    lo_item = lf_GetMergeEvent(lr_event, lo_item)
+                    ' One way, Outlook's later changes stay in Outlook only.
+                    If go_RecordPr = Enm_RecordPeriority.ArchiOffice OrElse (TwoWaySync AndAlso go_RecordPr = Enm_RecordPeriority.Outlook) Then
+                        lf_SaveSyncedEvent(lo_item, lr_event("event_id"), TwoWaySync)
+                    End If
+                Catch ex As System.Exception
+                    lb_allSynced = False
+                    OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
+                End Try
+            Next
+            If TwoWaySync Then
+                Dim ls_defaultreceipt As String = clsArchiOfficeHelper.gf_GetUserNameByID(GlobalUserID)
+                Dim lo_newApps As List(Of AppointmentItem) = clsOutlookHelper.gf_GetNewAppointments(New List(Of String))
+                li_counter = 1
+                For Each lo_app As AppointmentItem In lo_newApps
+                    AOOutlookSyncInPrograss.Invoke("adding new outlook appointments", lo_newApps.Count, li_counter)
+                    li_counter += 1
+                    Try
+                        ' lf_SaveAppointment gives the new event the next free id.
+                        Dim li_eventID As Integer = clsArchiOfficeHelper.gf_GetNewTableID("event", "event_id")
+                        If lo_app.IsRecurring Then
+                            Dim lo_recid As Guid = Guid.NewGuid
+                            lf_CreateReccurrence(lo_app.GetRecurrencePattern, lo_recid)
+                            lf_SetObjectProperties(lo_app, "eventRecurrenceid", lo_recid.ToString)
+                            lf_SaveAppointment(lo_app, ls_defaultreceipt, GlobalUserID, lo_recid, True)
+                        Else
+                            lf_SaveAppointment(lo_app, ls_defaultreceipt, GlobalUserID, Guid.Empty)
+                        End If
+                        lf_SetObjectProperties(lo_app, "ArchiID", li_eventID.ToString)
+                        lf_SaveSyncedEvent(lo_app, li_eventID, TwoWaySync)
+                    Catch ex As System.Exception
+                        lb_allSynced = False
+                        OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
+                    End Try
+                Next
+                Dim lo_tasks As List(Of TaskItem) = (From lo As Object In gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items Select CType(lo, TaskItem)).ToList
+                Dim lo_newTasks As List(Of TaskItem) = clsContactHelper.lf_GetNewOutlookATaskList(lo_tasks, String.Join(",", From lr As DataRow In ldt_synced.Rows Select ls_id = lr("event_id").ToString))
+                li_counter = 1
+                For Each lo_task As TaskItem In lo_newTasks
+                    AOOutlookSyncInPrograss.Invoke("adding new outlook tasks", lo_newTasks.Count, li_counter)
+                    li_counter += 1
+                    Try
+                        Dim li_eventID As Integer = clsArchiOfficeHelper.gf_GetNewTableID("event", "event_id")
+                        clsArchiOfficeHelper.gf_CreateNewEvent(String.Empty, String.Empty, li_eventID, lo_task.Subject, lo_task.Body, gf_GetEventTypeID(gEventType.Todo), lo_task.StartDate, lo_task.StartDate, lo_task.DueDate, lo_task.CreationTime, GlobalUserID, String.Empty, lo_task.Complete, False, True)
+                        clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid, GlobalUserID, li_eventID, 1)
+                        lf_SetObjectProperties(lo_task, "ArchiID", li_eventID.ToString)
+                        lf_SetObjectProperties(lo_task, "OUTLOOKID", lf_GetOutlookID(lo_task, li_eventID.ToString))
+                        lf_SetObjectProperties(lo_task, "Type", "OLD")
+                        lf_SetObjectProperties(lo_task, "ArchiOS", "SAVE")
+                        lf_SaveSyncedEvent(lo_task, li_eventID, TwoWaySync)
+                    Catch ex As System.Exception
+                        lb_allSynced = False
+                        OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
+                    End Try
+                Next
+            End If
+            If lb_allSynced Then gf_SetLastSyncDate(Outlook.OlItemType.olAppointmentItem, ld_syncStart)
+        Catch ex As System.Exception
+            lb_allSynced = False
+            OnAOOutlookErrorEvnt("gf_SyncEvents", New AOOutlookErrArgs(ex.ToString))
+        Finally
+            gb_syncprocess = False
+        End Try
+        Return lb_allSynced
+    End Function
+
+    ''' <summary>
+    ''' Fills the Outlook item of an event from its database row, field by field by modification
+    ''' date (go_RecordPr; None returns the item untouched): a to-do as a task, a repeating event as
+    ''' its recurring series, renewed when the database wins or its pattern changed, any other as an
+    ''' appointment. lo_item is the item already in Outlook, or Nothing for a new one. The item comes
+    ''' back stamped and unsaved.
+    ''' </summary>
+    Private Shared Function lf_GetMergeEvent(ByVal AoRecord As DataRow, ByVal lo_item As Object) As Object
+        Dim ls_eventID As String = AoRecord("event_id").ToString
+        Dim ls_subject As String = AoRecord("name").ToString
+        If Not String.IsNullOrEmpty(AoRecord("project_number").ToString) Then
+            ls_subject = "[" & AoRecord("project_number").ToString & "][" & AoRecord("project_name").ToString & "]:" & ls_subject
+        End If
+        Dim ld_start As DateTime = If(IsDBNull(AoRecord("start_datetime")), Date.Parse("#1/1/4501#"), AoRecord("start_datetime"))
+        Dim ld_end As DateTime? = If(IsDBNull(AoRecord("end_datetime")), Nothing, CType(AoRecord("end_datetime"), DateTime?))
+        Dim ls_attendee() As String = (From lr As DataRow In clsArchiOfficeHelper.gf_GetEventAttendees(AoRecord("event_id")).Rows Select ls_address = lr("description").ToString).ToArray
+        go_RecordPr = If(lo_item Is Nothing, Enm_RecordPeriority.ArchiOffice, lf_GetApplicationRecordPriority(AoRecord, lo_item.LastModificationTime))
+        If go_RecordPr = Enm_RecordPeriority.None Then Return lo_item
+        If lf_GetEventType(AoRecord("event_type_id").ToString) = gEventType.Todo Then
+            If lo_item Is Nothing Then lo_item = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items.Add(Outlook.OlItemType.olTaskItem)
+            lf_InitilizeTask(lo_item, ls_subject, AoRecord("description").ToString, ld_start, AoRecord("flag_progress_done").Equals(True), ld_end, String.Empty, ls_attendee, ls_eventID, AoRecord("clc_eventstatus").ToString, go_RecordPr)
+        ElseIf IsDBNull(AoRecord("event_recurrence_id")) Then
+            If lo_item Is Nothing Then lo_item = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem).Items.Add(Outlook.OlItemType.olAppointmentItem)
+            lf_InitilizeAppointment(lo_item, AoRecord("flag_all_day_event").ToString, AoRecord("duration").ToString, ld_start, ld_end, ls_subject, AoRecord("description").ToString, String.Join(";", ls_attendee), ls_eventID, AoRecord("all_day_event").ToString, go_RecordPr)
+        Else
+            Dim ls_recid As String = AoRecord("event_recurrence_id").ToString
+            If lo_item Is Nothing OrElse go_RecordPr = Enm_RecordPeriority.ArchiOffice OrElse Not lf_CompareReccuringPattern(CreateRecurringAppointment(AoRecord, False).GetRecurrencePattern, lo_item.GetRecurrencePattern) Then
+                Dim ls_oid As String = If(lo_item Is Nothing, String.Empty, lf_GetOutlookID(lo_item, ls_eventID, False))
+                lf_DeleteReccruingApt(ls_recid)
+                lo_item = CreateRecurringAppointment(AoRecord)
+                go_RecordPr = Enm_RecordPeriority.ArchiOffice
+                If Not String.IsNullOrEmpty(ls_oid) Then lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_oid)
+            End If
+            lf_SetObjectProperties(lo_item, "eventRecurrenceid", ls_recid)
+            lf_SetObjectProperties(lo_item, "MASTEROUTLOOKID", ls_recid)
+        End If
+        lf_SetObjectProperties(lo_item, "ArchiID", ls_eventID)
+        lf_SetObjectProperties(lo_item, "OUTLOOKID", lf_GetOutlookID(lo_item, ls_eventID))
+        lf_SetObjectProperties(lo_item, "Type", "OLD")
+        lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
+        Return lo_item
+    End Function
+
+    ''' <summary>
+    ''' Saves a synced Outlook item, with TwoWaySync writes it back to its event row through
+    ''' lf_ItemSaved (so both sides carry the same modification time and the next sync sees no
+    ''' change), and links the two in user_sync_event.
+    ''' </summary>
+    Private Shared Sub lf_SaveSyncedEvent(ByVal lo_item As Object, ByVal li_eventID As Integer, ByVal TwoWaySync As Boolean)
+        lo_item.Save()
+        If TwoWaySync Then
+            Dim lb_cancel As Boolean = False
+            gi_ItemID = li_eventID
+            If TypeOf lo_item Is TaskItem Then
+                go_ItemType = Outlook.OlItemType.olTaskItem
+                go_Task = lo_item
+            Else
+                go_ItemType = Outlook.OlItemType.olAppointmentItem
+                go_Appointment = lo_item
+            End If
+            go_DonotSaveItem = False
+            lf_ItemSaved(lb_cancel)
+        End If
+        clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, li_eventID, GlobalOlClientID, lf_GetOutlookID(lo_item, li_eventID.ToString), "user_sync_event", True)
+    End Sub
+
+    ''' <summary>
+    ''' Writes the pattern of a recurring Outlook appointment as a new event_recurrence row.
+    ''' </summary>
+    Private Shared Sub lf_CreateReccurrence(ByVal lo_pattern As RecurrencePattern, ByVal lo_recid As Guid)
+        Dim li_patternType As Integer, li_qualifier As Integer
+        Dim ls_pattern As String = String.Empty, ls_days As String = String.Empty
+        lf_SetReccurringPattern(li_patternType, ls_pattern, ls_days, li_qualifier, lo_pattern)
+        Dim li_rangeType As Integer = If(lo_pattern.NoEndDate, 1, If(lo_pattern.Occurrences > 0, 2, 3))
+        clsArchiOfficeHelper.gf_CreateReccurrenceEntry(Date.Now, lo_recid, ls_pattern, li_patternType, lo_pattern.Interval, ls_days, lo_pattern.PatternStartDate.Date.Add(lo_pattern.StartTime.TimeOfDay), lo_pattern.PatternEndDate.Date.Add(lo_pattern.EndTime.TimeOfDay), li_rangeType, lo_pattern.Occurrences, lo_pattern.PatternEndDate, li_qualifier, lo_pattern.DayOfMonth, lo_pattern.MonthOfYear)
+    End Sub
+
+    ''' <summary>
     ''' CreateTaskItem
     ''' </summary>
     ''' <param name="la_task"></param>
@@ -239,9 +473,9 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                 appItem.AllDayEvent = If(String.IsNullOrEmpty(alldayevent), False, If(alldayevent = "0", False, True))
 
                 Dim aoWeekdays = adt_recurreacepatter.Rows(0).Item("days_of_week").ToString
-                ' Substring(1) of NewLine is the line feed on Windows; stored weekdays are one
-                ' code per line.
-                Dim seperator As Char = System.Environment.NewLine.Substring(1)
+                ' Stored weekdays are one code per line, separated by a line feed (Substring(1)
+                ' of NewLine is one only on Windows, where NewLine is CR LF).
+                Dim seperator As Char = vbLf
                 If String.IsNullOrEmpty(aoWeekdays) Then aoWeekdays = "0"
                 Dim array() As String = Split(aoWeekdays, seperator)
                 Dim aptAoDayValue As Long = 0
@@ -591,7 +825,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
         Array.Reverse(strArray)
 
         str = New String(strArray)
-        _char = System.Environment.NewLine.Substring(1)
+        _char = vbLf
         str = str.Replace(",", _char)
 
         If str.Length > 1 Then
