@@ -67,6 +67,35 @@ Public Class clsEmail
         End Try
 
     End Sub
+    ''' <summary>
+    ''' Opens the email as an Outlook mail in its folder (gf_GetMailFolder), prefilled from the email
+    ''' row, with the files waiting in EmailAttachments\DownloadedFiles attached. Saving writes it back
+    ''' (lf_MailSaved, which also syncs its attachments); a copy left in Drafts is then moved into the
+    ''' folder and user_sync_email links the two.
+    ''' </summary>
+    Public Shared Sub gf_CreateOutlookEmail(ByVal email_id As Guid)
+        Try
+            CurrentMailID = email_id
+            go_newmail = lf_CreateNewMail(email_id)
+            gf_AddAttachment(email_id, go_newmail)
+            syncAttachments = True
+            lf_SetObjectProperties(go_newmail, "OUTLOOKID", email_id.ToString)
+            lf_SetObjectProperties(go_newmail, "ArchiID", email_id.ToString)
+            AddHandler go_newmail.Close, AddressOf lf_MailClose
+            AddHandler go_newmail.Write, AddressOf lf_MailSaved
+            AddHandler go_newmail.Send, AddressOf lf_MailSend
+            go_newmail.Display(True)
+            RemoveHandler go_newmail.Close, AddressOf lf_MailClose
+            RemoveHandler go_newmail.Write, AddressOf lf_MailSaved
+            RemoveHandler go_newmail.Send, AddressOf lf_MailSend
+            If go_newmail.Saved Then
+                lf_MoveSavedMail()
+                clsArchiOfficeHelper.gf_CreateorUpdatUserSyncEntry(GlobalUserID, email_id, GlobalOlClientID, email_id.ToString, "user_sync_email")
+            End If
+        Catch ex As System.Exception
+            OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookEmail", New AOOutlookErrArgs(ex.ToString))
+        End Try
+    End Sub
     Public Shared Function GetFolderByPath(ByVal FolderPath As String) As Microsoft.Office.Interop.Outlook.MAPIFolder
 
         gf_GetArchiFolder(OlItemType.olContactItem)
@@ -392,7 +421,7 @@ EndFunction:
         For Each li_mail In sentItems
             sentmail = CType(li_mail, MailItem)
 
-            If Not sentmail.UserProperties("OUTLOOKID") Is Nothing AndAlso sentmail.UserProperties("OUTLOOKID").Value.ToString = li_currentemilid.ToString AndAlso Not _contactFolder Is Nothing Then
+            If Not sentmail.UserProperties("OUTLOOKID") Is Nothing AndAlso sentmail.UserProperties("OUTLOOKID").Value.ToString = CurrentMailID.ToString AndAlso Not _contactFolder Is Nothing Then
                 sentmail.Move(_contactFolder)
                 Exit For
             End If
@@ -408,7 +437,7 @@ EndFunction:
 
         Try
             If Not go_newmail.Saved Then
-                clsArchiOfficeHelper.gf_UpdateEmailByID(li_currentemilid, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName,
+                clsArchiOfficeHelper.gf_UpdateEmailByID(CurrentMailID, go_newmail.BCC, go_newmail.CC, go_newmail.SentOnBehalfOfName,
                                              go_newmail.Subject, go_newmail.Body, go_newmail.To, go_newmail.HTMLBody, "Sent", go_newmail.LastModificationTime, EmailFolderPaht)
 
                 If li_EmailDocID.ToString <> Guid.Empty.ToString Then
@@ -583,7 +612,7 @@ EndFunction:
             Dim fileIDs As String
             fileIDs = String.Join(",", AOattachment.Cast(Of Object).Select(Function(atch) "'" & Replace(CStr(atch.FileName), "'", "''") & "'").ToArray())
 
-            Dim li_DT As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" & fileIDs & ") and email_id='" & li_currentemilid.ToString & "'", "")
+            Dim li_DT As DataTable = clsArchiOfficeHelper.gf_GetDataTable("select '|.'+CONVERT(varchar(50), email_attachment_id)+'|.' as ID  from email_attachment where filename_original not in(" & fileIDs & ") and email_id='" & CurrentMailID.ToString & "'", "")
             If Not li_DT Is Nothing Then
                 fileIDs = String.Join(",", (From atch As DataRow In li_DT Select atch.Field(Of String)("ID")).ToArray())
                 fileIDs = fileIDs.Replace("|.", "'")
