@@ -13,7 +13,7 @@ Module MainModule
     Private ErrorLogFileName As String = String.Empty
     Dim WithEvents ErrorOccured As clsAOGeneral
     Dim WithEvents AOOUtlookSyncPrograss As clsAOGeneral
-    Public gf_SyncPrograssForm As New msgForm
+    Public gf_SyncPrograssForm As New frmRecordProcessed
     Public gb_FormIsInDialog As Boolean = False 'make sure our form is not placed modally (prevent taskbar from showing
 
     Dim gs_AutoUpdateFolder As String
@@ -104,9 +104,6 @@ Module MainModule
             End If
             clsAOGeneral.gsArchiOfficeConnectionString = clsAOGeneral.gsArchiOfficeConnectionString.Replace(".|", " ")
             clsAOGeneral.gsArchiOfficeConnectionString = "Provider=SQLOLEDB.1;" & clsAOGeneral.gsArchiOfficeConnectionString
-            clsAOGeneral.gf_SetBaseFolder()
-            gs_AppName = clsAOGeneral.gs_AppName
-            clsAOGeneral.gf_SetServerTimeDiff()
             Dim ServerIP As String = String.Empty
 
             Dim oKey As RegistryKey
@@ -135,6 +132,10 @@ Module MainModule
                 End If
 
             End If
+            ' The database is first opened here, once the registry may have named its server.
+            clsAOGeneral.gf_SetBaseFolder()
+            gs_AppName = clsAOGeneral.gs_AppName
+            clsAOGeneral.gf_SetServerTimeDiff()
 
             Dim sql As String = "Select ParamValue from AOSTable where ParamName = 'TimeZone_" & ls_arg(4).Replace("'", "''") & "'"
             Dim resultArchiTimeZoneId As String = clsArchiOfficeHelper.gf_ExecuteScalar(sql)
@@ -552,7 +553,7 @@ repeatIt:
 
                 ioStream = WebRe.GetResponseStream() '  ' we use this to read the web server's response.
 
-                Dim pro As New msgForm
+                Dim pro As New frmRecordProcessed
                 pro.cmdCancel.Visible = True
                 pro.Text2.Text = "Downloading Update:"
                 pro.Text = gs_AppName + " Outlook Sync Tool Progress"
