@@ -157,5 +157,9 @@ Friend Class LibraryState
         GlobalUserID = TestBase.UserID
         GlobalOlClientID = 1
         GlobalVariables.UserTimeZone = Nothing
+        ' A run starts with no server clock difference: a clock without a date gives 0.
+        gs_ServerTimeZoneInfo = "ZONEID:UTC"
+        gf_SetServerTimeDiff()
+        gs_ServerTimeZoneInfo = String.Empty
     End Sub
 End Class
