@@ -217,7 +217,8 @@ Public Class clsEventHelper : Inherits clsAOGeneral
         Dim ld_end As DateTime? = If(IsDBNull(AoRecord("end_datetime")), Nothing, CType(AoRecord("end_datetime"), DateTime?))
         Dim ls_attendee() As String = (From lr As DataRow In clsArchiOfficeHelper.gf_GetEventAttendees(AoRecord("event_id")).Rows Select ls_address = lr("description").ToString).ToArray
         go_RecordPr = If(lo_item Is Nothing, Enm_RecordPeriority.ArchiOffice, lf_GetApplicationRecordPriority(AoRecord, lo_item.LastModificationTime))
-        If go_RecordPr = Enm_RecordPeriority.None Then Return lo_item
+        ' A series is checked against its pattern even when its event row did not change.
+        If go_RecordPr = Enm_RecordPeriority.None AndAlso IsDBNull(AoRecord("event_recurrence_id")) Then Return lo_item
         If lf_GetEventType(AoRecord("event_type_id").ToString) = gEventType.Todo Then
             If lo_item Is Nothing Then lo_item = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem).Items.Add(Outlook.OlItemType.olTaskItem)
             lf_InitilizeTask(lo_item, ls_subject, AoRecord("description").ToString, ld_start, AoRecord("flag_progress_done").Equals(True), ld_end, String.Empty, ls_attendee, ls_eventID, AoRecord("clc_eventstatus").ToString, go_RecordPr)
@@ -232,6 +233,8 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                 lo_item = CreateRecurringAppointment(AoRecord)
                 go_RecordPr = Enm_RecordPeriority.ArchiOffice
                 If Not String.IsNullOrEmpty(ls_oid) Then lf_SetObjectProperties(lo_item, "OUTLOOKID", ls_oid)
+            ElseIf go_RecordPr = Enm_RecordPeriority.None Then
+                Return lo_item
             End If
             lf_SetObjectProperties(lo_item, "eventRecurrenceid", ls_recid)
             lf_SetObjectProperties(lo_item, "MASTEROUTLOOKID", ls_recid)
