@@ -117,4 +117,16 @@ Public Class ContactTests
         Assert.Equal(Contact("Roe").UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_contact where contact_id='{0}'", Jane).Rows(0)(0))
         Assert.Empty(Errors)
     End Sub
+
+    <Fact>
+    Public Sub ViewOpensASyncedContactAndTellsOfOneNotYetInOutlook()
+        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+        Exec("insert into contact(contact_id,first_name,last_name,clc_flag_sync) values('55555555-0000-0000-0000-000000000003','Nina','New',1)")
+
+        Dim shown As String = Nothing
+        AsUser(Sub(item) shown = item.FirstName, "OK", Sub() Run(Sub() clsContactHelper.gf_ViewContactDetail(Jane)))
+        Assert.Equal("Jane", shown)
+        Assert.Equal({clsAOGeneral.gs_MessageBoxTitle}, AsUser(Nothing, "OK", Sub() Run(Sub() clsContactHelper.gf_ViewContactDetail(New Guid("55555555-0000-0000-0000-000000000003")))))
+        Assert.Empty(Errors)
+    End Sub
 End Class

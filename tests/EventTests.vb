@@ -109,7 +109,7 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub AddOpensAnAppointmentPrefilledSavingWritesBackAndViewOpensIt()
+    Public Sub AddOpensAnAppointmentOrASeriesPrefilledSavingWritesBackAndViewOpensIt()
         Dim shown As String = Nothing
         AsUser(Sub(item)
                    shown = item.Subject & " " & CDate(item.Start).ToString("HH:mm")
@@ -121,6 +121,14 @@ Public Class EventTests
         Assert.Equal(Appointment("Kickoff").UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_event where event_id=1").Rows(0)(0))
         AsUser(Sub(item) shown = item.Subject, "Yes", Sub() Run(Sub() clsEventHelper.gf_ViewEventDetail(1)))
         Assert.Equal("[P-100][Library]:Kickoff", shown)
+        Assert.Equal({clsAOGeneral.gs_MessageBoxTitle}, AsUser(Nothing, "OK", Sub() Run(Sub() clsEventHelper.gf_ViewEventDetail(2))))
+
+        AsUser(Sub(item)
+                   shown = item.Subject & " " & item.IsRecurring
+                   item.Body = "Weekly from Outlook"
+               End Sub, "Yes", Sub() Run(Sub() clsEventHelper.gf_CreateOutlookEvent(4, Enm_Operation.[New])))
+        Assert.Equal("Team meeting True", shown)
+        Assert.Equal("Weekly from Outlook", Rows("select description from event where event_id=4").Rows(0)(0))
         Assert.Empty(Errors)
     End Sub
 
@@ -137,5 +145,33 @@ Public Class EventTests
         AsUser(Sub(item) shown = item.Body, "Yes", Sub() Run(Sub() clsEventHelper.gf_ViewEventDetail(3)))
         Assert.Equal("Drawings from Outlook", shown)
         Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub ARecurringSeriesIsRenewedWhenItsPatternChangesAndOneMadeInOutlookGetsItsPatternRow()
+        Run(Sub() clsEventHelper.gf_SyncEvents(True))
+        Exec("update event_recurrence set number_of_occurrences=6, modify_date='{0:yyyy-MM-dd HH:mm:ss}'", Date.Now.AddMinutes(1))
+        Dim review As Outlook.AppointmentItem = StoreFolder(Store(), Calendar).Items.Add(Outlook.OlItemType.olAppointmentItem)
+        review.Subject = "Review"
+        review.Start = #1/5/2027 2:00:00 PM#
+        review.Duration = 30
+        With review.GetRecurrencePattern()
+            .RecurrenceType = Outlook.OlRecurrenceType.olRecursWeekly
+            .DayOfWeekMask = Outlook.OlDaysOfWeek.olTuesday
+            .Interval = 1
+            .StartTime = review.Start
+            .EndTime = review.End
+            .PatternStartDate = review.Start.Date
+            .Occurrences = 5
+        End With
+        review.Save()
+
+        Run(Sub() clsEventHelper.gf_SyncEvents(True))
+
+        Assert.Empty(Errors)
+        Dim meetings = ItemsOf(Calendar).Cast(Of Outlook.AppointmentItem).Where(Function(a) a.Subject = "Team meeting").ToList()
+        Assert.Equal(6, meetings.Single().GetRecurrencePattern().Occurrences)
+        Dim row As DataRow = Rows("select r.* from event e join event_recurrence r on r.event_recurrence_id=e.event_recurrence_id where e.name='Review'").Rows(0)
+        Assert.Equal({"Weekly", "2", "5", "1"}, {row("pattern"), row("days_of_week"), row("number_of_occurrences").ToString(), row("frequency").ToString()})
     End Sub
 End Class

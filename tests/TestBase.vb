@@ -93,22 +93,24 @@ Public MustInherit Class TestBase
     End Function
 
     ''' <summary>
-    ''' Plays the user while an item window is open: the first time it opens, edit runs on the item
-    ''' and the window is closed; every question is answered with the button of that text.
+    ''' Plays the user during the job: the first time an item window opens, edit runs on its item
+    ''' and the window is closed; every question is answered with the button of that text. Returns
+    ''' the titles of the windows that opened.
     ''' </summary>
-    Protected Sub AsUser(ByVal edit As Action(Of Object), ByVal answer As String, ByVal job As Action)
-        Dim edited As Boolean = False
+    Protected Function AsUser(ByVal edit As Action(Of Object), ByVal answer As String, ByVal job As Action) As List(Of String)
+        Dim shown As New List(Of String), seen As New HashSet(Of Form)
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick,
             Sub()
-                For Each f As Form In Application.OpenForms.Cast(Of Form).ToList()
+                ' The tool's progress window (left registered by its in-process runs) asks nothing.
+                For Each f As Form In Application.OpenForms.Cast(Of Form).Where(Function(o) o.Visible AndAlso o.Name <> "frmRecordProcessed" AndAlso seen.Add(o)).ToList()
+                    shown.Add(f.Text)
                     Dim button As Button = f.Controls.OfType(Of Button).FirstOrDefault(Function(b) b.Text = answer)
-                    If f.Name = "ItemWindow" AndAlso Not edited Then
-                        edited = True
-                        edit(CType(f.Controls("Grid"), PropertyGrid).SelectedObject)
+                    If f.Name = "ItemWindow" Then
+                        If edit IsNot Nothing Then edit(CType(f.Controls("Grid"), PropertyGrid).SelectedObject)
                         ' Closed after this tick: the save question it raises needs the timer again.
                         f.BeginInvoke(New MethodInvoker(AddressOf f.Close))
-                    ElseIf f.Name <> "ItemWindow" AndAlso button IsNot Nothing Then
+                    ElseIf button IsNot Nothing Then
                         button.PerformClick()
                     End If
                 Next
@@ -119,8 +121,8 @@ Public MustInherit Class TestBase
         Finally
             timer.Dispose()
         End Try
-        Assert.True(edited, "no item window opened")
-    End Sub
+        Return shown
+    End Function
 End Class
 
 ''' <summary>Resets the library's shared state the way a new run of the tool starts.</summary>

@@ -113,7 +113,8 @@ Public Class ToolTests
         Assert.InRange(clsAOGeneral.lf_GetServerTime(clock).Subtract(Date.Now).TotalMinutes, -1, 1)
         Dim progress As frmRecordProcessed = Application.OpenForms.OfType(Of frmRecordProcessed).Single()
         Assert.True(progress.Visible)
-        Assert.True(progress.pbProg.Maximum > 0)
+        Assert.Contains("email", progress.Text2.Text)
+        Assert.True(progress.pbProg.Value > 0)
     End Sub
 
     <Fact>
