@@ -838,7 +838,6 @@ Public Class clsAOGeneral
     ''' Joins ids into the quoted list form that gf_GetContacts takes, e.g. 'a','b' (quotes doubled).
     ''' </summary>
     Protected Shared Function lf_GetQuotedList(ByVal lo_ids As IEnumerable(Of String)) As String
-        If lo_ids Is Nothing Then Return String.Empty
         Return String.Join(",", lo_ids.Select(Function(ls_id) "'" & ls_id.Replace("'", "''") & "'"))
     End Function
     Protected Shared Function lf_ConvertToString(lo_object As Object) As String
