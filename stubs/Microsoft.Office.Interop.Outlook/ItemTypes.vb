@@ -13,20 +13,71 @@ Namespace Microsoft.Office.Interop.Outlook
         Function GetRecurrencePattern() As RecurrencePattern
     End Interface
 
-    Public Class ContactItem
-        Friend ReadOnly C As ItemCore
+    ''' <summary>
+    ''' What every item kind has: identity, times, user properties, Save/Delete/Move/Display and the
+    ''' Close and Write events (the stand-in's own base; Outlook's items share these members too).
+    ''' </summary>
+    Public MustInherit Class OutlookItem
+        Friend C As ItemCore
         Public Event Close(ByRef Cancel As Boolean)
         Public Event Write(ByRef Cancel As Boolean)
 
-        Friend Sub New(folder As MAPIFolder)
-            C = New ItemCore(Me, AddressOf Raise, folder)
-        End Sub
-
-        Private Function Raise(name As String) As Boolean
+        Friend Overridable Function Raise(name As String) As Boolean
             Dim cancel As Boolean
             If name = "Write" Then RaiseEvent Write(cancel) Else RaiseEvent Close(cancel)
             Return cancel
         End Function
+
+        <Browsable(False)> Public ReadOnly Property UserProperties As UserProperties
+            Get
+                Return C.Props
+            End Get
+        End Property
+        Public ReadOnly Property EntryID As String
+            Get
+                Return C.EntryID
+            End Get
+        End Property
+        Public ReadOnly Property CreationTime As Date
+            Get
+                Return C.Created
+            End Get
+        End Property
+        Public ReadOnly Property LastModificationTime As Date
+            Get
+                Return C.Modified
+            End Get
+        End Property
+        Public ReadOnly Property Saved As Boolean
+            Get
+                Return C.Saved
+            End Get
+        End Property
+        <Browsable(False)> Public ReadOnly Property GetInspector As Inspector
+            Get
+                Return New Inspector()
+            End Get
+        End Property
+        Public Overridable Sub Save()
+            C.Save()
+        End Sub
+        Public Sub Delete()
+            C.Delete()
+        End Sub
+        Public Function Move(DestFldr As MAPIFolder) As Object
+            Return C.Move(DestFldr)
+        End Function
+        Public Sub Display(Optional Modal As Object = False)
+            C.Display(Modal)
+        End Sub
+    End Class
+
+    Public Class ContactItem
+        Inherits OutlookItem
+
+        Friend Sub New(folder As MAPIFolder)
+            C = New ItemCore(Me, AddressOf Raise, folder)
+        End Sub
 
         Public Property Body As String = ""
         Public Property Title As String = ""
@@ -77,58 +128,14 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        <Browsable(False)> Public ReadOnly Property UserProperties As UserProperties
-            Get
-                Return C.Props
-            End Get
-        End Property
-        Public ReadOnly Property EntryID As String
-            Get
-                Return C.EntryID
-            End Get
-        End Property
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return C.Created
-            End Get
-        End Property
-        Public ReadOnly Property LastModificationTime As Date
-            Get
-                Return C.Modified
-            End Get
-        End Property
-        Public ReadOnly Property Saved As Boolean
-            Get
-                Return C.Saved
-            End Get
-        End Property
-        <Browsable(False)> Public ReadOnly Property GetInspector As Inspector
-            Get
-                Return New Inspector()
-            End Get
-        End Property
-        Public Sub Save()
-            C.Save()
-        End Sub
-        Public Sub Delete()
-            C.Delete()
-        End Sub
-        Public Function Move(DestFldr As MAPIFolder) As Object
-            Return C.Move(DestFldr)
-        End Function
-        Public Sub Display(Optional Modal As Object = False)
-            C.Display(Modal)
-        End Sub
     End Class
 
     Public Class AppointmentItem
+        Inherits OutlookItem
         Implements IScheduled
-        Friend ReadOnly C As ItemCore
         Friend ReadOnly R As Recipients
         Friend Pattern As RecurrencePattern
         Friend ReadOnly IsOccurrence As Boolean
-        Public Event Close(ByRef Cancel As Boolean)
-        Public Event Write(ByRef Cancel As Boolean)
 
         Friend Sub New(folder As MAPIFolder)
             C = New ItemCore(Me, AddressOf Raise, folder) : R = New Recipients()
@@ -142,12 +149,6 @@ Namespace Microsoft.Office.Interop.Outlook
             Subject = master.Subject : Body = master.Body : AllDayEvent = master.AllDayEvent
             Me.Start = start : Duration = minutes
         End Sub
-
-        Private Function Raise(name As String) As Boolean
-            Dim cancel As Boolean
-            If name = "Write" Then RaiseEvent Write(cancel) Else RaiseEvent Close(cancel)
-            Return cancel
-        End Function
 
         Public Property Subject As String = ""
         Public Property Body As String = ""
@@ -207,38 +208,8 @@ Namespace Microsoft.Office.Interop.Outlook
             Return Pattern.Dates().Select(Function(d) CObj(New AppointmentItem(Me, d.Date + Pattern.StartTime.TimeOfDay, minutes)))
         End Function
 
-        <Browsable(False)> Public ReadOnly Property UserProperties As UserProperties
-            Get
-                Return C.Props
-            End Get
-        End Property
-        Public ReadOnly Property EntryID As String
-            Get
-                Return C.EntryID
-            End Get
-        End Property
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return C.Created
-            End Get
-        End Property
-        Public ReadOnly Property LastModificationTime As Date
-            Get
-                Return C.Modified
-            End Get
-        End Property
-        Public ReadOnly Property Saved As Boolean
-            Get
-                Return C.Saved
-            End Get
-        End Property
-        <Browsable(False)> Public ReadOnly Property GetInspector As Inspector
-            Get
-                Return New Inspector()
-            End Get
-        End Property
         ''' <summary>A recurring master is saved with its first occurrence's Start and length, as Outlook keeps it.</summary>
-        Public Sub Save()
+        Public Overrides Sub Save()
             If Pattern IsNot Nothing AndAlso Not IsOccurrence Then
                 Dim first = Occurrences().FirstOrDefault()
                 If first IsNot Nothing Then
@@ -247,34 +218,17 @@ Namespace Microsoft.Office.Interop.Outlook
             End If
             C.Save()
         End Sub
-        Public Sub Delete()
-            C.Delete()
-        End Sub
-        Public Function Move(DestFldr As MAPIFolder) As Object
-            Return C.Move(DestFldr)
-        End Function
-        Public Sub Display(Optional Modal As Object = False)
-            C.Display(Modal)
-        End Sub
     End Class
 
     Public Class TaskItem
+        Inherits OutlookItem
         Implements IScheduled
-        Friend ReadOnly C As ItemCore
         Friend ReadOnly R As New Recipients()
         Friend Pattern As RecurrencePattern
-        Public Event Close(ByRef Cancel As Boolean)
-        Public Event Write(ByRef Cancel As Boolean)
 
         Friend Sub New(folder As MAPIFolder)
             C = New ItemCore(Me, AddressOf Raise, folder)
         End Sub
-
-        Private Function Raise(name As String) As Boolean
-            Dim cancel As Boolean
-            If name = "Write" Then RaiseEvent Write(cancel) Else RaiseEvent Close(cancel)
-            Return cancel
-        End Function
 
         Public Property Subject As String = ""
         Public Property Body As String = ""
@@ -318,68 +272,21 @@ Namespace Microsoft.Office.Interop.Outlook
             Return Pattern
         End Function
 
-        <Browsable(False)> Public ReadOnly Property UserProperties As UserProperties
-            Get
-                Return C.Props
-            End Get
-        End Property
-        Public ReadOnly Property EntryID As String
-            Get
-                Return C.EntryID
-            End Get
-        End Property
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return C.Created
-            End Get
-        End Property
-        Public ReadOnly Property LastModificationTime As Date
-            Get
-                Return C.Modified
-            End Get
-        End Property
-        Public ReadOnly Property Saved As Boolean
-            Get
-                Return C.Saved
-            End Get
-        End Property
-        <Browsable(False)> Public ReadOnly Property GetInspector As Inspector
-            Get
-                Return New Inspector()
-            End Get
-        End Property
-        Public Sub Save()
-            C.Save()
-        End Sub
-        Public Sub Delete()
-            C.Delete()
-        End Sub
-        Public Function Move(DestFldr As MAPIFolder) As Object
-            Return C.Move(DestFldr)
-        End Function
-        Public Sub Display(Optional Modal As Object = False)
-            C.Display(Modal)
-        End Sub
     End Class
 
     Public Class MailItem
-        Friend ReadOnly C As ItemCore
+        Inherits OutlookItem
         Friend ReadOnly A As Attachments
-        Public Event Close(ByRef Cancel As Boolean)
-        Public Event Write(ByRef Cancel As Boolean)
         Public Event Send(ByRef Cancel As Boolean)
 
         Friend Sub New(folder As MAPIFolder)
             C = New ItemCore(Me, AddressOf Raise, folder) : A = New Attachments(Me)
         End Sub
 
-        Private Function Raise(name As String) As Boolean
+        Friend Overrides Function Raise(name As String) As Boolean
+            If name <> "Send" Then Return MyBase.Raise(name)
             Dim cancel As Boolean
-            Select Case name
-                Case "Write" : RaiseEvent Write(cancel)
-                Case "Send" : RaiseEvent Send(cancel)
-                Case Else : RaiseEvent Close(cancel)
-            End Select
+            RaiseEvent Send(cancel)
             Return cancel
         End Function
 
@@ -425,48 +332,6 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        <Browsable(False)> Public ReadOnly Property UserProperties As UserProperties
-            Get
-                Return C.Props
-            End Get
-        End Property
-        Public ReadOnly Property EntryID As String
-            Get
-                Return C.EntryID
-            End Get
-        End Property
-        Public ReadOnly Property CreationTime As Date
-            Get
-                Return C.Created
-            End Get
-        End Property
-        Public ReadOnly Property LastModificationTime As Date
-            Get
-                Return C.Modified
-            End Get
-        End Property
-        Public ReadOnly Property Saved As Boolean
-            Get
-                Return C.Saved
-            End Get
-        End Property
-        <Browsable(False)> Public ReadOnly Property GetInspector As Inspector
-            Get
-                Return New Inspector()
-            End Get
-        End Property
-        Public Sub Save()
-            C.Save()
-        End Sub
-        Public Sub Delete()
-            C.Delete()
-        End Sub
-        Public Function Move(DestFldr As MAPIFolder) As Object
-            Return C.Move(DestFldr)
-        End Function
-        Public Sub Display(Optional Modal As Object = False)
-            C.Display(Modal)
-        End Sub
     End Class
 
 End Namespace

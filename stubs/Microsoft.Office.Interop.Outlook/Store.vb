@@ -32,10 +32,7 @@ Namespace Microsoft.Office.Interop.Outlook
         End Function
 
         Friend Shared Function [Of](item As Object) As ItemCore
-            If TypeOf item Is ContactItem Then Return DirectCast(item, ContactItem).C
-            If TypeOf item Is AppointmentItem Then Return DirectCast(item, AppointmentItem).C
-            If TypeOf item Is TaskItem Then Return DirectCast(item, TaskItem).C
-            Return DirectCast(item, MailItem).C
+            Return DirectCast(item, OutlookItem).C
         End Function
 
         ''' <summary>False for a new item and after any change since the last Save or load.</summary>
