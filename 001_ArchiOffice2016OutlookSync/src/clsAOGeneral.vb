@@ -756,6 +756,18 @@ Public Class clsAOGeneral
 
     End Function
     ''' <summary>
+    ''' Stamps a synced Outlook item with its database id (ArchiID), its sync id (OUTLOOKID, kept when it
+    ''' has one), Type "OLD" and ArchiOS "SAVE", and returns the sync id.
+    ''' </summary>
+    Protected Shared Function lf_SetSyncProperties(ByRef userObject As Object, ByVal ls_archiID As String) As String
+        Dim ls_oid As String = lf_GetOutlookID(userObject, ls_archiID)
+        lf_SetObjectProperties(userObject, "ArchiID", ls_archiID)
+        lf_SetObjectProperties(userObject, "OUTLOOKID", ls_oid)
+        lf_SetObjectProperties(userObject, "Type", "OLD")
+        lf_SetObjectProperties(userObject, "ArchiOS", "SAVE")
+        Return ls_oid
+    End Function
+    ''' <summary>
     ''' Appointments and tasks share the "event" sync date, so syncing either one moves it for both.
     ''' </summary>
     Public Shared Function gf_GetLastSyncDate(ByVal ItemType As Outlook.OlItemType) As Date

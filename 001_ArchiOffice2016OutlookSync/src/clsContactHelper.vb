@@ -50,9 +50,7 @@ Public Class clsContactHelper
                 OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs("No sync address for contact " & contact_id.ToString()))
                 Exit Sub
             End If
-            Dim ls_oid As String = lf_GetOutlookID(go_ContactItem, contact_id.ToString())
-            lf_SetObjectProperties(go_ContactItem, "ArchiID", contact_id.ToString())
-            lf_SetObjectProperties(go_ContactItem, "OUTLOOKID", ls_oid)
+            Dim ls_oid As String = lf_SetSyncProperties(go_ContactItem, contact_id.ToString())
             go_ItemType = Outlook.OlItemType.olContactItem
             go_DonotSaveItem = False
             AddHandler go_ContactItem.Close, AddressOf lf_ItemClose
@@ -137,11 +135,7 @@ Public Class clsContactHelper
     ''' modification time (so the next sync sees no change) and links them in user_sync_contact.
     ''' </summary>
     Private Shared Sub lf_SaveSyncedContact(ByVal lo_contact As Outlook.ContactItem, ByVal lo_AOContact As Contact)
-        Dim ls_oid As String = lf_GetOutlookID(lo_contact, lo_AOContact.contact_id.ToString())
-        lf_SetObjectProperties(lo_contact, "ArchiID", lo_AOContact.contact_id.ToString())
-        lf_SetObjectProperties(lo_contact, "OUTLOOKID", ls_oid)
-        lf_SetObjectProperties(lo_contact, "Type", "OLD")
-        lf_SetObjectProperties(lo_contact, "ArchiOS", "SAVE")
+        Dim ls_oid As String = lf_SetSyncProperties(lo_contact, lo_AOContact.contact_id.ToString())
         lo_contact.Save()
         lo_AOContact.modify_date = lo_contact.LastModificationTime
         lo_AOContact.MyState = BoState.Dirty

@@ -179,10 +179,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                         Dim li_eventID As Integer = clsArchiOfficeHelper.gf_GetNewTableID("event", "event_id")
                         clsArchiOfficeHelper.gf_CreateNewEvent(String.Empty, String.Empty, li_eventID, lo_task.Subject, lo_task.Body, gf_GetEventTypeID(gEventType.Todo), lo_task.StartDate, lo_task.StartDate, lo_task.DueDate, lo_task.CreationTime, GlobalUserID, String.Empty, lo_task.Complete, False, True)
                         clsArchiOfficeHelper.gf_CreateUserSyncEventEntry(Guid.NewGuid, GlobalUserID, li_eventID, 1)
-                        lf_SetObjectProperties(lo_task, "ArchiID", li_eventID.ToString)
-                        lf_SetObjectProperties(lo_task, "OUTLOOKID", lf_GetOutlookID(lo_task, li_eventID.ToString))
-                        lf_SetObjectProperties(lo_task, "Type", "OLD")
-                        lf_SetObjectProperties(lo_task, "ArchiOS", "SAVE")
+                        lf_SetSyncProperties(lo_task, li_eventID.ToString)
                         lf_SaveSyncedEvent(lo_task, li_eventID, TwoWaySync)
                     Catch ex As System.Exception
                         lb_allSynced = False
@@ -239,10 +236,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
             lf_SetObjectProperties(lo_item, "eventRecurrenceid", ls_recid)
             lf_SetObjectProperties(lo_item, "MASTEROUTLOOKID", ls_recid)
         End If
-        lf_SetObjectProperties(lo_item, "ArchiID", ls_eventID)
-        lf_SetObjectProperties(lo_item, "OUTLOOKID", lf_GetOutlookID(lo_item, ls_eventID))
-        lf_SetObjectProperties(lo_item, "Type", "OLD")
-        lf_SetObjectProperties(lo_item, "ArchiOS", "SAVE")
+        lf_SetSyncProperties(lo_item, ls_eventID)
         Return lo_item
     End Function
 
