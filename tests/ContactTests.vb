@@ -32,12 +32,6 @@ Public Class ContactTests
         Return ItemsOf(ContactFolder).Cast(Of Outlook.ContactItem).Single(Function(c) c.LastName = lastName)
     End Function
 
-    Private Function Snapshot() As String
-        Return File.ReadAllText(StoreFile) & String.Join("|", From t In {"contact", "address", "communications", "user_sync_contact"}
-                                                          From r As DataRow In Rows("select * from " & t & " order by 1").Rows
-                                                          Select String.Join(",", r.ItemArray))
-    End Function
-
     <Fact>
     Public Sub TwoWaySyncBringsBothSidesTogetherAndASecondSyncChangesNothing()
         Run(Sub() Assert.True(clsContactHelper.gf_SyncContacts(True)))
@@ -59,9 +53,9 @@ Public Class ContactTests
         Assert.Equal(2, Count("communications", "contact_id='" & olgaID & "' and description in ('olga@outside.org','555-0199')"))
         Assert.Equal(Contact("Outside").UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_contact where contact_id='{0}'", olgaID).Rows(0)(0))
 
-        Dim before As String = Snapshot()
+        Dim before As String = Snapshot("contact", "address", "communications", "user_sync_contact")
         Run(Sub() Assert.True(clsContactHelper.gf_SyncContacts(True)))
-        Assert.Equal(before, Snapshot())
+        Assert.Equal(before, Snapshot("contact", "address", "communications", "user_sync_contact"))
     End Sub
 
     <Fact>

@@ -19,14 +19,19 @@ Public Class EmailTests
         Exec("insert into document(document_id,title,is_folder) values('44444444-0000-0000-0000-0000000000f0','Emails',1)")
         Exec("insert into document_project values('44444444-0000-0000-0000-0000000000f1','44444444-0000-0000-0000-0000000000f0','{0}',1)", Tower)
         For i = 0 To 2
-            Exec("insert into document(document_id,title) values('{0}','Mail {1}')", Emails(i).ToString().Replace("-0000000000e", "-00000000d0e"), i)
+            Exec("insert into document(document_id,title) values('{0}','Mail {1}')", DocumentOf(i), i)
             Exec("insert into email(email_id,document_id,email_to,email_cc,email_subject,email_text_body,email_html_body,email_from) values('{0}','{1}','to{2}@example.org','cc@example.org','Subject {2}','Body {2}','<p>Body {2}</p>','ann@office.org')",
-                 Emails(i), Emails(i).ToString().Replace("-0000000000e", "-00000000d0e"), i)
+                 Emails(i), DocumentOf(i), i)
         Next
-        Exec("insert into document_contact values('44444444-0000-0000-0000-0000000000d1','{0}','{1}',1,1)", Emails(0).ToString().Replace("-0000000000e", "-00000000d0e"), John)
-        Exec("insert into document_contact values('44444444-0000-0000-0000-0000000000d2','{0}','{1}',1,1)", Emails(1).ToString().Replace("-0000000000e", "-00000000d0e"), Carl)
-        Exec("insert into document_project values('44444444-0000-0000-0000-0000000000d3','{0}','{1}',1)", Emails(2).ToString().Replace("-0000000000e", "-00000000d0e"), Tower)
+        Exec("insert into document_contact values('44444444-0000-0000-0000-0000000000d1','{0}','{1}',1,1)", DocumentOf(0), John)
+        Exec("insert into document_contact values('44444444-0000-0000-0000-0000000000d2','{0}','{1}',1,1)", DocumentOf(1), Carl)
+        Exec("insert into document_project values('44444444-0000-0000-0000-0000000000d3','{0}','{1}',1)", DocumentOf(2), Tower)
     End Sub
+
+    ''' <summary>The document id of email i.</summary>
+    Private Shared Function DocumentOf(ByVal i As Integer) As String
+        Return "44444444-0000-0000-0000-00000000d0e" & (i + 1)
+    End Function
 
     Public Overrides Sub Dispose()
         If Directory.Exists(Uploads) Then Directory.Delete(Uploads, True)

@@ -39,12 +39,6 @@ Public Class EventTests
         Return ItemsOf(Calendar).Cast(Of Outlook.AppointmentItem).Single(Function(a) a.Subject.EndsWith(subject))
     End Function
 
-    Private Function Snapshot() As String
-        Return File.ReadAllText(StoreFile) & String.Join("|", From t In {"event", "event_attendee", "event_recurrence", "user_sync_event"}
-                                                          From r As DataRow In Rows("select * from " & t & " order by 1").Rows
-                                                          Select String.Join(",", r.ItemArray))
-    End Function
-
     <Fact>
     Public Sub TwoWaySyncBringsBothSidesTogetherAndASecondSyncChangesNothing()
         AddDentist()
@@ -73,9 +67,9 @@ Public Class EventTests
         Assert.Equal(2, Count("event_attendee", "event_id=" & id.ToString() & " and contact_id in ('" & Jane.ToString() & "','" & UserContactID.ToString() & "')"))
         Assert.Equal(Appointment("Dentist").UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_event where event_id={0}", id).Rows(0)(0))
 
-        Dim before As String = Snapshot()
+        Dim before As String = Snapshot("event", "event_attendee", "event_recurrence", "user_sync_event")
         Run(Sub() Assert.True(clsEventHelper.gf_SyncEvents(True)))
-        Assert.Equal(before, Snapshot())
+        Assert.Equal(before, Snapshot("event", "event_attendee", "event_recurrence", "user_sync_event"))
     End Sub
 
     <Fact>

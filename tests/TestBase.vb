@@ -68,6 +68,13 @@ Public MustInherit Class TestBase
         Return CInt(Rows("select count(*) from " & table & " where " & where).Rows(0)(0))
     End Function
 
+    ''' <summary>The store file and the rows of the given tables, to see whether a run changed anything.</summary>
+    Protected Function Snapshot(ParamArray tables() As String) As String
+        Return File.ReadAllText(StoreFile) & String.Join("|", From t In tables
+                                                          From r As DataRow In Rows("select * from " & t & " order by 1").Rows
+                                                          Select String.Join(",", r.ItemArray))
+    End Function
+
     ''' <summary>Runs a job as a new run of the tool does: with a new Outlook session on the store file.</summary>
     Protected Sub Run(ByVal job As Action)
         LibraryState.Reset("Provider=SQLOLEDB.1;Data Source=" & DbFile)
