@@ -82,14 +82,15 @@ Public Class ContactTests
     End Sub
 
     <Fact>
-    Public Sub ADeletedItemRowRemovesTheContactFromOutlook()
-        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+    Public Sub ADeletedItemRowRemovesTheContactFromOutlookPastOneWithoutOutlookID()
+        ' One way, Olga stays first in the folder without an OUTLOOKID.
+        Run(Sub() clsContactHelper.gf_SyncContacts(False))
         Dim oid As String = Contact("Name").UserProperties("OUTLOOKID").Value
         ' Deleting a contact, ArchiOffice drops its row and lists its sync id for the sync tool.
         Exec("delete from contact where contact_id='{0}'", Max)
         Exec("insert into sync_deleted_items(sync_id_outlook,contact_id,user_id,item_type) values('{0}','{1}','{2}','CONTACT')", oid, Max, UserID)
 
-        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+        Run(Sub() clsContactHelper.gf_SyncContacts(False))
 
         Assert.Empty(Errors)
         Assert.DoesNotContain(ItemsOf(ContactFolder).Cast(Of Outlook.ContactItem), Function(c) c.LastName = "Name")
@@ -113,13 +114,16 @@ Public Class ContactTests
     End Sub
 
     <Fact>
-    Public Sub ViewOpensASyncedContactAndTellsOfOneNotYetInOutlook()
-        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+    Public Sub ViewAndAddOpenASyncedContactPastOneWithoutOutlookIDAndViewTellsOfOneNotYetInOutlook()
+        Run(Sub() clsContactHelper.gf_SyncContacts(False))
         Exec("insert into contact(contact_id,first_name,last_name,clc_flag_sync) values('55555555-0000-0000-0000-000000000003','Nina','New',1)")
 
         Dim shown As String = Nothing
         AsUser(Sub(item) shown = item.FirstName, "OK", Sub() Run(Sub() clsContactHelper.gf_ViewContactDetail(Jane)))
         Assert.Equal("Jane", shown)
+        AsUser(Sub(item) shown = item.LastName, "Yes", Sub() Run(Sub() clsContactHelper.gf_CreateOutlookContact(Jane, Enm_Operation.[New])))
+        Assert.Equal("Roe", shown)
+        Assert.Equal(3, ItemsOf(ContactFolder).Count)
         Assert.Equal({clsAOGeneral.gs_MessageBoxTitle}, AsUser(Nothing, "OK", Sub() Run(Sub() clsContactHelper.gf_ViewContactDetail(New Guid("55555555-0000-0000-0000-000000000003")))))
         Assert.Empty(Errors)
     End Sub

@@ -25,11 +25,11 @@ Public Class EventTests
         Next
     End Sub
 
-    ''' <summary>An appointment made in Outlook, which the database does not know.</summary>
+    ''' <summary>An appointment made in Outlook, which the database does not know, before the others but the series.</summary>
     Private Sub AddDentist()
         Dim dentist As Outlook.AppointmentItem = StoreFolder(Store(), Calendar).Items.Add(Outlook.OlItemType.olAppointmentItem)
         dentist.Subject = "Dentist"
-        dentist.Start = #1/14/2027 3:00:00 PM#
+        dentist.Start = #1/10/2027 3:00:00 PM#
         dentist.Duration = 60
         dentist.Recipients.Add("jane@roe.org")
         dentist.Save()
@@ -103,7 +103,8 @@ Public Class EventTests
     End Sub
 
     <Fact>
-    Public Sub AddOpensAnAppointmentOrASeriesPrefilledSavingWritesBackAndViewOpensIt()
+    Public Sub AddOpensAnAppointmentOrASeriesPrefilledSavingWritesBackAndViewOpensItPastOneWithoutOutlookID()
+        AddDentist()
         Dim shown As String = Nothing
         AsUser(Sub(item)
                    shown = item.Subject & " " & CDate(item.Start).ToString("HH:mm")

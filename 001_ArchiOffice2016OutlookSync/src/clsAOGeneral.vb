@@ -894,9 +894,7 @@ Public Class clsAOGeneral
                     lo_olItems.IncludeRecurrences = True
 
                     lo_olItems.Sort("[Start]")
-                    ' Every item scanned must carry an OUTLOOKID property; an item without one
-                    ' makes the query throw.
-                    Dim lo_olCalItem As Object = (From ldr As Object In lo_olItems Where ldr.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
+                    Dim lo_olCalItem As Object = (From ldr As Object In lo_olItems Where ldr.UserProperties("OUTLOOKID") IsNot Nothing AndAlso ldr.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
                     ' When the ID is not found in the calendar, the search moves on to the task
                     ' folder.
                     If lo_olCalItem Is Nothing Then
@@ -929,7 +927,7 @@ Public Class clsAOGeneral
         If Not String.IsNullOrEmpty(ls_olookentryid.Trim) Then
             Dim of_Folder As Outlook.MAPIFolder = ls_Ostoretype
             Dim lfo_Item As Object = Nothing
-            lfo_Item = (From fitem As Object In of_Folder.Items Where fitem.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
+            lfo_Item = (From fitem As Object In of_Folder.Items Where fitem.UserProperties("OUTLOOKID") IsNot Nothing AndAlso fitem.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
             Return lfo_Item
         Else
             Return Nothing
