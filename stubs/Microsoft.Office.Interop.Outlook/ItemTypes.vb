@@ -6,13 +6,6 @@ Imports System.Xml.Serialization
 
 Namespace Microsoft.Office.Interop.Outlook
 
-    ''' <summary>What appointments and tasks have in common, for the store file.</summary>
-    Friend Interface IScheduled
-        ReadOnly Property Recipients As Recipients
-        ReadOnly Property IsRecurring As Boolean
-        Function GetRecurrencePattern() As RecurrencePattern
-    End Interface
-
     ''' <summary>
     ''' What every item kind has: identity, times, user properties, Save/Delete/Move/Display and the
     ''' Close and Write events (the stand-in's own base; Outlook's items share these members too).
@@ -70,6 +63,27 @@ Namespace Microsoft.Office.Interop.Outlook
         Public Sub Display(Optional Modal As Object = False)
             C.Display(Modal)
         End Sub
+    End Class
+
+    ''' <summary>What appointments and tasks have in common (the stand-in's own base): recipients and a recurrence.</summary>
+    Public MustInherit Class ScheduledItem
+        Inherits OutlookItem
+        Friend R As New Recipients()
+        Friend Pattern As RecurrencePattern
+
+        <Browsable(False)> Public ReadOnly Property Recipients As Recipients
+            Get
+                Return R
+            End Get
+        End Property
+
+        Public ReadOnly Property IsRecurring As Boolean
+            Get
+                Return Pattern IsNot Nothing
+            End Get
+        End Property
+
+        Public MustOverride Function GetRecurrencePattern() As RecurrencePattern
     End Class
 
     Public Class ContactItem
@@ -131,14 +145,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class AppointmentItem
-        Inherits OutlookItem
-        Implements IScheduled
-        Friend ReadOnly R As Recipients
-        Friend Pattern As RecurrencePattern
+        Inherits ScheduledItem
         Friend ReadOnly IsOccurrence As Boolean
 
         Friend Sub New(folder As MAPIFolder)
-            C = New ItemCore(Me, AddressOf Raise, folder) : R = New Recipients()
+            C = New ItemCore(Me, AddressOf Raise, folder)
         End Sub
 
         ' One occurrence of a recurring master, as listed by an Items view with IncludeRecurrences. It shares the
@@ -182,20 +193,8 @@ Namespace Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        <Browsable(False)> Public ReadOnly Property Recipients As Recipients Implements IScheduled.Recipients
-            Get
-                Return R
-            End Get
-        End Property
-
-        Public ReadOnly Property IsRecurring As Boolean Implements IScheduled.IsRecurring
-            Get
-                Return Pattern IsNot Nothing
-            End Get
-        End Property
-
         ''' <summary>The first call makes the item recurring (weekly on Start's weekday, no end date).</summary>
-        Public Function GetRecurrencePattern() As RecurrencePattern Implements IScheduled.GetRecurrencePattern
+        Public Overrides Function GetRecurrencePattern() As RecurrencePattern
             If Pattern Is Nothing Then Pattern = New RecurrencePattern(Start, [End])
             Return Pattern
         End Function
@@ -221,10 +220,7 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class TaskItem
-        Inherits OutlookItem
-        Implements IScheduled
-        Friend ReadOnly R As New Recipients()
-        Friend Pattern As RecurrencePattern
+        Inherits ScheduledItem
 
         Friend Sub New(folder As MAPIFolder)
             C = New ItemCore(Me, AddressOf Raise, folder)
@@ -253,20 +249,8 @@ Namespace Microsoft.Office.Interop.Outlook
             End Set
         End Property
 
-        <Browsable(False)> Public ReadOnly Property Recipients As Recipients Implements IScheduled.Recipients
-            Get
-                Return R
-            End Get
-        End Property
-
-        Public ReadOnly Property IsRecurring As Boolean Implements IScheduled.IsRecurring
-            Get
-                Return Pattern IsNot Nothing
-            End Get
-        End Property
-
         ''' <summary>The first call makes the task recurring, starting at StartDate (or today).</summary>
-        Public Function GetRecurrencePattern() As RecurrencePattern Implements IScheduled.GetRecurrencePattern
+        Public Overrides Function GetRecurrencePattern() As RecurrencePattern
             Dim first = If(StartDate = ItemCore.NoDate, Date.Today, StartDate)
             If Pattern Is Nothing Then Pattern = New RecurrencePattern(first, first)
             Return Pattern

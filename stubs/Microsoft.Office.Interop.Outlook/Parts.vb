@@ -2,11 +2,17 @@
 ' This file: the small objects hanging off an item (user properties, recipients, attachments, inspector).
 Namespace Microsoft.Office.Interop.Outlook
 
-    Public Class UserProperties
+    ''' <summary>
+    ''' What the stand-in's collections share (its own base): Count, Item by 1-based number or, where the
+    ''' collection names its members, by name (Nothing when missing), and For Each over a copy.
+    ''' </summary>
+    Public MustInherit Class OutlookList(Of T)
         Implements IEnumerable
-        Friend ReadOnly L As New List(Of UserProperty)
+        Friend ReadOnly L As List(Of T)
+        Private ReadOnly mNameOf As Func(Of T, String)
 
-        Friend Sub New()
+        Friend Sub New(list As List(Of T), Optional name As Func(Of T, String) = Nothing)
+            L = list : mNameOf = name
         End Sub
 
         Public ReadOnly Property Count As Integer
@@ -15,13 +21,24 @@ Namespace Microsoft.Office.Interop.Outlook
             End Get
         End Property
 
-        ''' <summary>By name (Nothing when missing) or by 1-based number.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As UserProperty
+        Default Public ReadOnly Property Item(Index As Object) As T
             Get
-                If TypeOf Index Is String Then Return L.FirstOrDefault(Function(p) String.Equals(p.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
+                If mNameOf IsNot Nothing AndAlso TypeOf Index Is String Then Return L.FirstOrDefault(Function(x) String.Equals(mNameOf(x), CStr(Index), StringComparison.OrdinalIgnoreCase))
                 Return L(CInt(Index) - 1)
             End Get
         End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return L.ToList().GetEnumerator()
+        End Function
+    End Class
+
+    Public Class UserProperties
+        Inherits OutlookList(Of UserProperty)
+
+        Friend Sub New()
+            MyBase.New(New List(Of UserProperty), Function(p) p.Name)
+        End Sub
 
         ''' <summary>Returns the new property (or the existing one of that name).</summary>
         Public Function Add(Name As String, Type As OlUserPropertyType, Optional AddToFolderFields As Object = True, Optional DisplayFormat As Object = Nothing) As UserProperty
@@ -31,10 +48,6 @@ Namespace Microsoft.Office.Interop.Outlook
                 L.Add(p)
             End If
             Return p
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -64,24 +77,11 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Recipients
-        Implements IEnumerable
-        Friend ReadOnly L As New List(Of Recipient)
+        Inherits OutlookList(Of Recipient)
 
         Friend Sub New()
+            MyBase.New(New List(Of Recipient))
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
-
-        ''' <summary>1-based.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As Recipient
-            Get
-                Return L(CInt(Index) - 1)
-            End Get
-        End Property
 
         ''' <summary>Name is the text; Address is the text too when it contains "@", else "".</summary>
         Public Function Add(Name As String) As Recipient
@@ -92,10 +92,6 @@ Namespace Microsoft.Office.Interop.Outlook
 
         Public Function ResolveAll() As Boolean
             Return True
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
         End Function
     End Class
 
@@ -169,36 +165,19 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Attachments
-        Implements IEnumerable
-        Friend ReadOnly L As New List(Of Attachment)
+        Inherits OutlookList(Of Attachment)
         Private ReadOnly mMail As MailItem
 
         Friend Sub New(mail As MailItem)
+            MyBase.New(New List(Of Attachment))
             mMail = mail
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return L.Count
-            End Get
-        End Property
-
-        ''' <summary>1-based.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As Attachment
-            Get
-                Return L(CInt(Index) - 1)
-            End Get
-        End Property
 
         ''' <summary>Source is a file path; its bytes are kept in the item.</summary>
         Public Function Add(Source As Object, Optional Type As Object = Nothing, Optional Position As Object = Nothing, Optional DisplayName As Object = Nothing) As Attachment
             Dim a As New Attachment(mMail, System.IO.Path.GetFileName(CStr(Source)), File.ReadAllBytes(CStr(Source)))
             L.Add(a)
             Return a
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return L.ToList().GetEnumerator()
         End Function
     End Class
 

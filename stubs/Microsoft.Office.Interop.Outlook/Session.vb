@@ -48,28 +48,14 @@ Namespace Microsoft.Office.Interop.Outlook
     End Class
 
     Public Class Folders
-        Implements IEnumerable
+        Inherits OutlookList(Of MAPIFolder)
         Private ReadOnly mStore As StoreFile
-        Private ReadOnly mList As List(Of MAPIFolder)
         Private ReadOnly mOwner As MAPIFolder
 
         Friend Sub New(store As StoreFile, list As List(Of MAPIFolder), owner As MAPIFolder)
-            mStore = store : mList = list : mOwner = owner
+            MyBase.New(list, Function(f) f.Name)
+            mStore = store : mOwner = owner
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mList.Count
-            End Get
-        End Property
-
-        ''' <summary>By name (Nothing when missing) or by 1-based number.</summary>
-        Default Public ReadOnly Property Item(Index As Object) As MAPIFolder
-            Get
-                If TypeOf Index Is String Then Return mList.FirstOrDefault(Function(f) String.Equals(f.Name, CStr(Index), StringComparison.OrdinalIgnoreCase))
-                Return mList(CInt(Index) - 1)
-            End Get
-        End Property
 
         ''' <summary>Type is an OlDefaultFolders value; missing (or Type.Missing) means the parent's item type.</summary>
         Public Function Add(Name As String, Optional Type As Object = Nothing) As MAPIFolder
@@ -83,13 +69,9 @@ Namespace Microsoft.Office.Interop.Outlook
                 End Select
             End If
             Dim f As New MAPIFolder(mStore, Name, kind, mOwner)
-            mList.Add(f)
+            L.Add(f)
             mStore.Write()
             Return f
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mList.ToList().GetEnumerator()
         End Function
     End Class
 

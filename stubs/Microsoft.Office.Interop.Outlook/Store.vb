@@ -146,7 +146,7 @@ Namespace Microsoft.Office.Interop.Outlook
             For Each u In core.Props.L
                 x.Add(New XElement("UserProperty", New XAttribute("Name", u.Name), u.Value))
             Next
-            Dim s = TryCast(item, IScheduled)
+            Dim s = TryCast(item, ScheduledItem)
             If s IsNot Nothing Then
                 For Each r In s.Recipients.L
                     x.Add(New XElement("Recipient", New XAttribute("Name", r.Name), New XAttribute("Address", r.Address), New XAttribute("Type", r.Kind)))
@@ -190,12 +190,12 @@ Namespace Microsoft.Office.Interop.Outlook
                     Case "LastModificationTime" : core.Modified = CDate(Parse(e.Value, GetType(Date)))
                     Case "UserProperty" : core.Props.Add(e.@Name, OlUserPropertyType.olText).Value = e.Value
                     Case "Recipient"
-                        If TypeOf item Is IScheduled Then DirectCast(item, IScheduled).Recipients.Add(e.@Name).Kind = CInt(If(e.@Type, "1"))
+                        If TypeOf item Is ScheduledItem Then DirectCast(item, ScheduledItem).Recipients.Add(e.@Name).Kind = CInt(If(e.@Type, "1"))
                     Case "Attachment"
                         Dim m = DirectCast(item, MailItem)
                         m.A.L.Add(New Attachment(m, e.@FileName, Convert.FromBase64String(e.Value)))
                     Case "Recurrence"
-                        Dim pattern = DirectCast(item, IScheduled).GetRecurrencePattern()
+                        Dim pattern = DirectCast(item, ScheduledItem).GetRecurrencePattern()
                         For Each a In e.Attributes()
                             SetValue(pattern, a.Name.LocalName, a.Value)
                         Next
