@@ -123,7 +123,10 @@ Namespace Microsoft.Office.Interop.Outlook
         Friend Sub Write()
             Stamp += 1
             Dim doc As New XDocument(New XElement("OutlookStore", Roots.Select(Function(f) FolderXml(f))))
-            doc.Save(FilePath)
+            ' Line breaks inside values are written as character references, so a CR LF reads back as one.
+            Using w = Xml.XmlWriter.Create(FilePath, New Xml.XmlWriterSettings With {.Indent = True, .NewLineHandling = Xml.NewLineHandling.Entitize})
+                doc.Save(w)
+            End Using
         End Sub
 
         Private Shared Function FolderXml(f As MAPIFolder) As XElement
