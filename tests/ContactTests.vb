@@ -25,6 +25,11 @@ Public Class ContactTests
         olga.LastName = "Outside"
         olga.Email1Address = "olga@outside.org"
         olga.BusinessTelephoneNumber = "555-0199"
+        olga.BusinessAddressStreet = "9 Side St" & vbCrLf & "Floor 2"
+        olga.CallbackTelephoneNumber = "555-0201"
+        olga.CompanyMainTelephoneNumber = "555-0202"
+        olga.OtherTelephoneNumber = "555-0203"
+        olga.HomeTelephoneNumber = "555-0204"
         olga.Save()
     End Sub
 
@@ -34,6 +39,14 @@ Public Class ContactTests
 
     <Fact>
     Public Sub TwoWaySyncBringsBothSidesTogetherAndASecondSyncChangesNothing()
+        ' A contact without a sync address, and one tagged in Outlook but not yet synced.
+        Exec("insert into contact(contact_id,first_name,last_name,job_title,clc_flag_sync,modify_date) values('55555555-0000-0000-0000-000000000004','Nora','Noaddress','Engineer',1,'2026-01-01 10:00:00')")
+        Exec("insert into user_sync_contact(user_sync_contact_id,user_id,contact_id,flag_for_search,ol_client_id) values('{0}','{1}','55555555-0000-0000-0000-000000000004',1,1)", Guid.NewGuid(), UserID)
+        Dim tina As Outlook.ContactItem = StoreFolder(Store(), ContactFolder).Items.Add(Outlook.OlItemType.olContactItem)
+        tina.LastName = "Tagged"
+        tina.UserProperties.Add("Type", Outlook.OlUserPropertyType.olText).Value = "New"
+        tina.Save()
+
         Run(Sub() Assert.True(clsContactHelper.gf_SyncContacts(True)))
 
         Assert.Empty(Errors)
@@ -44,12 +57,15 @@ Public Class ContactTests
         Assert.Equal({"jane@roe.example", "jane.roe@work.example"}, {roe.Email1Address, roe.Email2Address})
         Assert.Equal(Jane.ToString(), roe.UserProperties("ArchiID").Value)
         Assert.Equal(Max.ToString(), Contact("Name").UserProperties("ArchiID").Value)
+        Assert.Equal("Engineer", Contact("Noaddress").JobTitle)
         Assert.Equal(roe.UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_contact where contact_id='{0}'", Jane).Rows(0)(0))
-        Assert.Equal(4, Count("contact"))
+        Assert.Equal(6, Count("contact"))
+        Assert.Equal(1, Count("contact", "last_name='Tagged'"))
         Dim olga As DataTable = Rows("select * from contact where last_name='Outside'")
         Assert.Equal(1, olga.Rows.Count)
         Dim olgaID As String = olga.Rows(0)("contact_id").ToString()
         Assert.Equal(3, Count("address", "contact_id='" & olgaID & "'"))
+        Assert.Equal({"9 Side St", "Floor 2"}, Rows("select address1,address2 from address where tab_name='Business' and contact_id='{0}'", olgaID).Rows(0).ItemArray)
         Assert.Equal(2, Count("communications", "contact_id='" & olgaID & "' and description in ('olga@outside.org','555-0199')"))
         Assert.Equal(Contact("Outside").UserProperties("OUTLOOKID").Value, Rows("select sync_id_outlook from user_sync_contact where contact_id='{0}'", olgaID).Rows(0)(0))
 
@@ -71,13 +87,30 @@ Public Class ContactTests
         Run(Sub() clsContactHelper.gf_SyncContacts(True))
         Dim roe As Outlook.ContactItem = Contact("Roe")
         roe.Body = "Changed in Outlook"
+        roe.BusinessAddressStreet = "1 Main St" & vbCrLf & "Suite 5"
         roe.Save()
         Run(Sub() clsContactHelper.gf_SyncContacts(True))
         Assert.Equal("Changed in Outlook", Rows("select misc_comments from contact where contact_id='{0}'", Jane).Rows(0)(0))
+        Assert.Equal({"1 Main St", "Suite 5"}, Rows("select address1,address2 from address where contact_id='{0}'", Jane).Rows(0).ItemArray)
 
         Exec("update contact set misc_comments='Changed in the database', modify_date='{1:yyyy-MM-dd HH:mm:ss}' where contact_id='{0}'", Jane, Date.Now.AddMinutes(1))
         Run(Sub() clsContactHelper.gf_SyncContacts(True))
         Assert.Equal("Changed in the database", Contact("Roe").Body)
+        Assert.Empty(Errors)
+    End Sub
+
+    <Fact>
+    Public Sub WhenTheDatabaseWinsEachPhoneNumberKeepsItsOutlookField()
+        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+        ' ArchiOffice marks Olga's home address for sync too, and changes her later.
+        Exec("update address set sync_flag=1 where tab_name='Home' and contact_id=(select contact_id from contact where last_name='Outside')")
+        Exec("update contact set misc_comments='Changed in the database', modify_date='{0:yyyy-MM-dd HH:mm:ss}' where last_name='Outside'", Date.Now.AddMinutes(1))
+
+        Run(Sub() clsContactHelper.gf_SyncContacts(True))
+
+        Dim olga As Outlook.ContactItem = Contact("Outside")
+        Assert.Equal("Changed in the database", olga.Body)
+        Assert.Equal({"555-0201", "555-0202", "555-0203", "555-0204"}, {olga.CallbackTelephoneNumber, olga.CompanyMainTelephoneNumber, olga.OtherTelephoneNumber, olga.HomeTelephoneNumber})
         Assert.Empty(Errors)
     End Sub
 

@@ -46,10 +46,6 @@ Public Class clsContactHelper
             gi_ItemType = If(go_ContactItem Is Nothing, enm_RecordType.NewRecord, enm_RecordType.EditedRecord)
             If go_ContactItem IsNot Nothing Then lo_OutlookContacts.Add(go_ContactItem)
             go_ContactItem = lf_GetMergeContact(go_AOContact, clsArchiOfficeHelper.gf_GetOutlookEntryID(contact_id, "user_sync_contact"), lo_OutlookContacts, True)
-            If go_ContactItem Is Nothing Then
-                OnAOOutlookErrorEvnt.Invoke("gf_CreateOutlookContact", New AOOutlookErrArgs("No sync address for contact " & contact_id.ToString()))
-                Exit Sub
-            End If
             Dim ls_oid As String = lf_SetSyncProperties(go_ContactItem, contact_id.ToString())
             go_ItemType = Outlook.OlItemType.olContactItem
             go_DonotSaveItem = False
@@ -145,17 +141,16 @@ Public Class clsContactHelper
 
     'Basic Information
     Private Shared Function lf_GetNewOutlookContactList(ByVal lo_contactlist As List(Of Outlook.ContactItem), ByVal ls_AOContactID As String) As List(Of Outlook.ContactItem)
-        ' An Outlook contact counts as new when it has no "Type" user property, or when its
-        ' ArchiID is not found in ls_AOContactID. The test is a substring match on one string,
-        ' so an ID that appears inside a longer listed ID counts as present.
-        Return (From lst In lo_contactlist Where lst.UserProperties("Type") Is Nothing _
+        ' An Outlook contact counts as new when it has no "Type" user property, no ArchiID, or an
+        ' ArchiID not found in ls_AOContactID, the quoted list of the synced contact ids.
+        Return (From lst In lo_contactlist Where lst.UserProperties("Type") Is Nothing OrElse lst.UserProperties("ArchiID") Is Nothing _
             OrElse Not ls_AOContactID.Contains(lst.UserProperties("ArchiID").Value.ToString()) Select lst).ToList()
     End Function
     Friend Shared Function lf_GetNewOutlookATaskList(ByVal lo_tasklist As List(Of Outlook.TaskItem), ByVal ls_AOEventID As String) As List(Of Outlook.TaskItem)
-        ' Same rule as the contact list: no "Type" property, or an ArchiID not found as a
-        ' substring of ls_AOEventID, marks the task as new.
-        Return (From lst In lo_tasklist Where lst.UserProperties("Type") Is Nothing _
-            OrElse Not ls_AOEventID.Contains(lst.UserProperties("ArchiID").Value.ToString()) Select lst).ToList()
+        ' Same rule as the contact list: no "Type" property, no ArchiID, or an ArchiID not among
+        ' the ids of ls_AOEventID (joined by ",") marks the task as new.
+        Return (From lst In lo_tasklist Where lst.UserProperties("Type") Is Nothing OrElse lst.UserProperties("ArchiID") Is Nothing _
+            OrElse Not ls_AOEventID.Split(","c).Contains(lst.UserProperties("ArchiID").Value.ToString()) Select lst).ToList()
     End Function
     ''' <summary>
     ''' Finds the Outlook contact whose OUTLOOKID user property equals lsoid, first in the list
@@ -230,10 +225,9 @@ Public Class clsContactHelper
         End With
         'Deal with Address
         Dim addressTab As DataTable = clsArchiOfficeHelper.gf_GetContactSyncAddress(AOContact.contact_id)
-        ' Returns Nothing when the contact has no sync address rows. By this point the name,
-        ' title and comment fields on lo_contact have already been changed.
+        ' A contact without sync address rows comes back with its name, title and comments merged.
         If addressTab Is Nothing OrElse addressTab.Rows.Count = 0 Then
-            Return Nothing
+            Return lo_contact
         End If
         Dim Address As Address
         ' Addresses are loaded from the table only when the contact has none yet, so addresses
@@ -345,7 +339,7 @@ Public Class clsContactHelper
                     If Not lsBusinessAddressStreet Is Nothing Then
                         If lsBusinessAddressStreet.Contains(vbCr) Then
                             addressline1 = lsBusinessAddressStreet.Substring(0, lsBusinessAddressStreet.IndexOf(vbCr))
-                            addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr))
+                            addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                         Else
                             addressline1 = .BusinessAddressStreet
                             addressline2 = String.Empty
@@ -385,11 +379,13 @@ Public Class clsContactHelper
             End If
 
             ' The counters map repeated types onto numbered Outlook slots. The first three
-            ' e-mails go to Email1 to Email3, and the first two calls go to Home and Home2.
+            ' e-mails go to Email1 to Email3, the first two calls go to Home and Home2, and the
+            ' first three other numbers go to Callback, Company main and Other.
             ' Rows beyond those slots are still counted but left unchanged.
             Dim lastOutlookFaxCounter As Short = 1
             Dim lastOutlookEmailCounter As Byte = 1
             Dim lastOutlookCallCounter As Integer = 1
+            Dim lastOutlookOtherCounter As Integer = 1
             For Each communicationTab As Communication In _addr.Communication
                 communicationTab.MyState = BoState.Dirty
                 Select Case (communicationTab.ItemImage)
@@ -427,11 +423,19 @@ Public Class clsContactHelper
                         .PagerNumber = lf_GetMergeVale(communicationTab.description, .PagerNumber, lo_RecordPriority)
                         communicationTab.description = .PagerNumber
                     Case 10 'Other
-                        ' Code 10 is merged only into the company main number, though the
-                        ' Outlook read below also creates code 10 entries from the callback
-                        ' and other numbers.
-                        .CompanyMainTelephoneNumber = lf_GetMergeVale(communicationTab.description, .CompanyMainTelephoneNumber, lo_RecordPriority)
-                        communicationTab.description = .CompanyMainTelephoneNumber
+                        ' The callback, company main and other numbers, in the order
+                        ' gf_GetBusinessCommunication reads them as code 10.
+                        If lastOutlookOtherCounter = 1 Then
+                            .CallbackTelephoneNumber = lf_GetMergeVale(communicationTab.description, .CallbackTelephoneNumber, lo_RecordPriority)
+                            communicationTab.description = .CallbackTelephoneNumber
+                        ElseIf lastOutlookOtherCounter = 2 Then
+                            .CompanyMainTelephoneNumber = lf_GetMergeVale(communicationTab.description, .CompanyMainTelephoneNumber, lo_RecordPriority)
+                            communicationTab.description = .CompanyMainTelephoneNumber
+                        ElseIf lastOutlookOtherCounter = 3 Then
+                            .OtherTelephoneNumber = lf_GetMergeVale(communicationTab.description, .OtherTelephoneNumber, lo_RecordPriority)
+                            communicationTab.description = .OtherTelephoneNumber
+                        End If
+                        lastOutlookOtherCounter += 1
                     Case 12 'Web
                         .BusinessHomePage = lf_GetMergeVale(communicationTab.description, .BusinessHomePage, lo_RecordPriority)
                         communicationTab.description = .BusinessHomePage
@@ -478,7 +482,7 @@ Public Class clsContactHelper
                 Dim lsBusinessAddressStreet As String = .BusinessAddressStreet
                 If lsBusinessAddressStreet.Contains(vbCr) Then
                     addressline1 = lsBusinessAddressStreet.Substring(0, lsBusinessAddressStreet.IndexOf(vbCr))
-                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr))
+                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     addressline1 = .BusinessAddressStreet
                     addressline2 = String.Empty
@@ -539,8 +543,8 @@ Public Class clsContactHelper
         Return communications
     End Function
     ''' <summary>
-    ''' Same street split as the business address. The home phone here uses code 10, while the
-    ''' business communication list uses 5.
+    ''' Same street split as the business address. The home phone is a call (code 5), as in the
+    ''' business communication list.
     ''' </summary>
     Protected Shared Function lf_GetAOHomeAddress(ByVal outlookcontact As Outlook.ContactItem, ByVal contact_id As System.Guid) As Address
         Dim Address As New Address
@@ -551,7 +555,7 @@ Public Class clsContactHelper
                 Dim lsBusinessAddressStreet As String = .HomeAddressStreet
                 If lsBusinessAddressStreet.Contains(vbCr) Then
                     addressline1 = lsBusinessAddressStreet.Substring(0, lsBusinessAddressStreet.IndexOf(vbCr))
-                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr))
+                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     addressline1 = .HomeAddressStreet
                     addressline2 = String.Empty
@@ -578,7 +582,7 @@ Public Class clsContactHelper
             Address.contact_id = contact_id
             ' Home gets only three communications: fax, phone and personal web page.
             Address.Communication.Add(New Communication(contact_id, Address.address_id, 4, .HomeFaxNumber)) 'Fax
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 10, .HomeTelephoneNumber)) 'Home
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, 5, .HomeTelephoneNumber)) 'Home
             Address.Communication.Add(New Communication(contact_id, Address.address_id, 12, .PersonalHomePage)) 'Web Site
 
         End With
@@ -593,7 +597,7 @@ Public Class clsContactHelper
                 Dim lsBusinessAddressStreet As String = .OtherAddressStreet
                 If lsBusinessAddressStreet.Contains(vbCr) Then
                     addressline1 = lsBusinessAddressStreet.Substring(0, lsBusinessAddressStreet.IndexOf(vbCr))
-                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr))
+                    addressline2 = lsBusinessAddressStreet.Substring(lsBusinessAddressStreet.IndexOf(vbCr)).TrimStart(ControlChars.Cr, ControlChars.Lf)
                 Else
                     addressline1 = .OtherAddressStreet
                     addressline2 = String.Empty
