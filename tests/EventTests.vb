@@ -144,7 +144,14 @@ Public Class EventTests
 
     <Fact>
     Public Sub ARecurringSeriesIsRenewedWhenItsPatternChangesAndOneMadeInOutlookGetsItsPatternRow()
+        ' A yearly series on March 15.
+        Exec("insert into event(event_id,name,event_type_id,start_datetime,end_datetime,event_date,flag_all_day_event,event_recurrence_id,flag_repeating_event,modify_date) values(5,'Anniversary','00000003-0000-0000-0000-000000000000','2027-03-15 09:00:00','2027-03-15 10:00:00','2027-03-15 09:00:00',0,'66666666-0000-0000-0000-0000000000e2',1,'2026-01-01 10:00:00')")
+        Exec("insert into event_recurrence(event_recurrence_id,pattern,pattern_type,frequency,start_datetime,stop_datetime,range_type,number_of_occurrences,qualifier,dayofmonth,monthofyear,modify_date) values('66666666-0000-0000-0000-0000000000e2','Yearly',1,1,'2027-03-15 09:00:00','2027-03-15 10:00:00',2,3,0,15,3,'2026-01-01 10:00:00')")
+        Exec("insert into user_sync_event(user_sync_event_id,user_id,event_id,flag_for_search,ol_client_id) values('{0}','{1}',5,1,1)", Guid.NewGuid(), UserID)
         Run(Sub() clsEventHelper.gf_SyncEvents(True))
+        Dim anniversary As Outlook.AppointmentItem = Appointment("Anniversary")
+        Assert.Equal(3, anniversary.GetRecurrencePattern().MonthOfYear)
+        Assert.Equal(#3/15/2027 9:00:00 AM#, anniversary.Start)
         Exec("update event_recurrence set number_of_occurrences=6, modify_date='{0:yyyy-MM-dd HH:mm:ss}'", Date.Now.AddMinutes(1))
         Dim review As Outlook.AppointmentItem = StoreFolder(Store(), Calendar).Items.Add(Outlook.OlItemType.olAppointmentItem)
         review.Subject = "Review"

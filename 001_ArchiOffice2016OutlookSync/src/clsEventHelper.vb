@@ -410,8 +410,8 @@ Public Class clsEventHelper : Inherits clsAOGeneral
     End Sub
     ''' <summary>
     ''' Adds an appointment to the Archi folder and fills it from the stored pattern. Returns
-    ''' Nothing when there is no pattern row or when any exception occurs. When saveNewOjbect is
-    ''' False the item is returned unsaved, for comparison only.
+    ''' Nothing when there is no pattern row or, after reporting it, when any exception occurs. When
+    ''' saveNewOjbect is False the item is returned unsaved, for comparison only.
     ''' </summary>
     Public Shared Function CreateRecurringAppointment(ByVal AoRecord As DataRow, Optional ByVal saveNewOjbect As Boolean = True, Optional ByRef outRecPatter As Outlook.RecurrencePattern = Nothing) As Outlook.AppointmentItem
 
@@ -576,13 +576,11 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                             recurringPattern.RecurrenceType = Outlook.OlRecurrenceType.olRecursYearly
                             If adt_recurreacepatter.Rows(0).Item("DayOfMonth") <= 31 AndAlso adt_recurreacepatter.Rows(0).Item("DayOfMonth") >= 1 Then Short.TryParse(adt_recurreacepatter.Rows(0).Item("DayOfMonth"), recurringPattern.DayOfMonth)
                             If adt_recurreacepatter.Rows(0).Item("MonthOfYear") <= 12 AndAlso adt_recurreacepatter.Rows(0).Item("MonthOfYear") >= 1 Then Short.TryParse(adt_recurreacepatter.Rows(0).Item("MonthOfYear"), recurringPattern.MonthOfYear)
-                            recurringPattern.MonthOfYear += 1
                         Else
                             recurringPattern.RecurrenceType = Outlook.OlRecurrenceType.olRecursYearNth
 
                             If adt_recurreacepatter.Rows(0).Item("MonthOfYear") <= 12 AndAlso adt_recurreacepatter.Rows(0).Item("MonthOfYear") >= 1 Then
                                 Short.TryParse(adt_recurreacepatter.Rows(0).Item("MonthOfYear"), recurringPattern.MonthOfYear)
-                                recurringPattern.MonthOfYear += 1
                             End If
 
                             If adt_recurreacepatter.Rows(0).Item("qualifier") > 0 AndAlso adt_recurreacepatter.Rows(0).Item("qualifier") < 6 Then
@@ -622,7 +620,8 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                     recurringPattern.Occurrences = adt_recurreacepatter.Rows(0).Item("number_of_occurrences")
                 ElseIf adt_recurreacepatter.Rows(0).Item("range_type") = 3 Then
                     recurringPattern.NoEndDate = False
-                    DateTime.TryParse(adt_recurreacepatter.Rows(0).Item("occurrence_end_by"), recurringPattern.PatternEndDate)
+                    Dim id_EndBy As DateTime
+                    If DateTime.TryParse(adt_recurreacepatter.Rows(0).Item("occurrence_end_by"), id_EndBy) Then recurringPattern.PatternEndDate = id_EndBy
                 End If
                 ' The pattern is handed back only when the caller passed in a non-Nothing
                 ' reference.
@@ -643,7 +642,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                 Return Nothing
             End If
         Catch ex As System.Exception
-
+            OnAOOutlookErrorEvnt("CreateRecurringAppointment", New AOOutlookErrArgs(ex.ToString))
         End Try
     End Function
     ''' <summary>
@@ -929,9 +928,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                                           ByVal defaultreceipt As String, _
                                           ByRef loginuserid As Guid, _
                                           ByVal recid As Guid, Optional ByVal isReccuring As Boolean = False, Optional ByRef outlookidls As String = "")
-        ' Any failing step is skipped and the following ones still run, so the event, attendees
-        ' and sync entries can be written even when an earlier step failed.
-        On Error Resume Next
+        ' A failing step ends the save; gf_SyncEvents reports it and keeps the sync date.
 
         Dim userid As Guid
         Dim contactname As String
@@ -952,13 +949,14 @@ Public Class clsEventHelper : Inherits clsAOGeneral
             ' 'O''Neil'.
             ListOfAttendeeAs.Add("'" & If(item, String.Empty).Replace("'", "''") & "'")
         Next
-        dtb_contactName = clsArchiOfficeHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " + String.Join(",", ListOfAttendeeAs.ToArray) + " )", "")
+        ' Without recipients there is nothing to look up, and an empty IN list is not valid SQL.
+        dtb_contactName = If(ListOfAttendeeAs.Count = 0, New DataTable, clsArchiOfficeHelper.gf_GetDataTable("select cm.contact_id,c.clc_contact_name_display,cm.description from communications cm inner join contact c  on cm.contact_id=c.contact_id where cm.description in ( " + String.Join(",", ListOfAttendeeAs.ToArray) + " )", ""))
         AtteRecorCount = 0
         aptsubject = _app.Subject
-        ' Expects the subject format built in CreateRecurringAppointment. Example:
+        ' Reads the subject format built in CreateRecurringAppointment. Example:
         ' "[1001][Library]:Kickoff" gives qualification "1001", project "Library" and subject
-        ' "Kickoff".
-        If aptsubject.Contains(":") AndAlso aptsubject.Length > 0 Then
+        ' "Kickoff". Any other subject, e.g. "Call: budget", stays whole.
+        If aptsubject Like "[[]*][[]*]:*" Then
             aptquilfication = aptsubject.Substring(1, aptsubject.IndexOf("]", 1) - 1)
             aptprojectname = aptsubject.Substring(aptsubject.IndexOf("]") + 2)
             If aptprojectname.Length > 0 Then aptprojectname = aptprojectname.Substring(0, aptprojectname.IndexOf("]"))
@@ -975,7 +973,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
         For Each myrow In dtb_contactName.Rows
             AtteRecorCount += 1
             Guid.TryParse(myrow.Item("contact_id").ToString, userid)
-            contactname = myrow(1)
+            contactname = myrow(1).ToString
             clsArchiOfficeHelper.gf_CreaterNewEventAttendee(Guid.NewGuid, appqrId, GlobalUserID.ToString, userid.ToString, contactname, False)
 
 
