@@ -442,7 +442,7 @@ Public Class clsAOGeneral
                     Return lofirstFolder
                 End If
                 For Each of_Folder As Outlook.MAPIFolder In lofirstFolder.Folders
-                    If of_Folder.Name = ArchiTaskFolderNameInOutlook Then
+                    If of_Folder.Name = ArchiEmailFolderNameInOutlook Then
                         Return of_Folder
                     End If
                 Next
@@ -847,6 +847,13 @@ Public Class clsAOGeneral
     End Function
 
     ''' <summary>
+    ''' The Restrict filter for calendar items listed with IncludeRecurrences: occurrences up to ten
+    ''' years ahead. Without it an endless series would list occurrences for ever.
+    ''' </summary>
+    Protected Shared Function lf_GetRecurrenceWindow() As String
+        Return "[Start] <= '" & Date.Now.AddYears(10) & "'"
+    End Function
+    ''' <summary>
     ''' Joins ids into the quoted list form that gf_GetContacts takes, e.g. 'a','b' (quotes doubled).
     ''' </summary>
     Protected Shared Function lf_GetQuotedList(ByVal lo_ids As IEnumerable(Of String)) As String
@@ -888,12 +895,15 @@ Public Class clsAOGeneral
                 If (ls_olookentryid.Length >= 14 OrElse lo_eventtype = gEventType.Appointment OrElse lo_eventtype = gEventType.Milestone) Then
 
                     Dim lo_Folder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
+                    ' With the separate-folder option off, appointments are in the default calendar.
+                    If lo_Folder Is Nothing Then lo_Folder = gf_OutLookApplication().GetNamespace("MAPI").GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
                     Dim lo_olItems As Outlook.Items = lo_Folder.Items
                     ' Outlook expands recurrences only when the collection is also sorted by
                     ' [Start], so the Sort call has to stay.
                     lo_olItems.IncludeRecurrences = True
 
                     lo_olItems.Sort("[Start]")
+                    lo_olItems = lo_olItems.Restrict(lf_GetRecurrenceWindow())
                     Dim lo_olCalItem As Object = (From ldr As Object In lo_olItems Where ldr.UserProperties("OUTLOOKID") IsNot Nothing AndAlso ldr.UserProperties("OUTLOOKID").Value.ToString = ls_olookentryid).DefaultIfEmpty().First
                     ' When the ID is not found in the calendar, the search moves on to the task
                     ' folder.

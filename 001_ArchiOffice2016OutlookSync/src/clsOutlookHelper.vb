@@ -7,8 +7,8 @@ Public Class clsOutlookHelper
     Inherits clsAOGeneral
     ''' <summary>
     ''' Collects OUTLOOKID values from the archive folder for itemtype. Mail is kept one level
-    ''' deeper, in the child folders of each mail-type subfolder. For the other types, returns
-    ''' Nothing when the folder is missing.
+    ''' deeper, in the child folders of each mail-type subfolder. Returns Nothing when the folder
+    ''' is missing.
     ''' </summary>
     Public Shared Function gf_GetSynedIDlist(ByVal itemtype As Outlook.OlItemType) As List(Of String)
         Dim lo_Fldr As Outlook.MAPIFolder
@@ -24,6 +24,7 @@ Public Class clsOutlookHelper
             Case Outlook.OlItemType.olMailItem
                 Dim ll_syncitem As List(Of String)
                 lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olMailItem)
+                If lo_Fldr Is Nothing Then Return Nothing
                 Dim alloutlookids As New List(Of String)
                 For Each lo_Email As Outlook.MAPIFolder In lo_Fldr.Folders
                     ' 0 is olMailItem, so subfolders of other item types are skipped.
@@ -111,6 +112,7 @@ skipstatement:
         Dim aptitem = lo_Fldr.Items
         aptitem.IncludeRecurrences = True
         aptitem.Sort("[Start]")
+        aptitem = aptitem.Restrict(lf_GetRecurrenceWindow())
         Return (From lst In aptitem Where lst.UserProperties(PropertyName).value = Outlooid Select CType(lst, Outlook.AppointmentItem)).DefaultIfEmpty.First
     End Function
     ''' <summary>
@@ -125,6 +127,7 @@ skipstatement:
         Dim aptitem = lo_Fldr.Items
         aptitem.IncludeRecurrences = True
         aptitem.Sort("[Start]")
+        aptitem = aptitem.Restrict(lf_GetRecurrenceWindow())
         Return (From lst In aptitem Where lst.UserProperties(PropertyName).value = Outlooid AndAlso lst.LastModificationTime.Date = aptdate.Date Select CType(lst, Outlook.AppointmentItem)).DefaultIfEmpty.First
     End Function
     ''' <summary>
@@ -139,6 +142,7 @@ skipstatement:
         Dim aptitem = lo_Fldr.Items
         aptitem.IncludeRecurrences = True
         aptitem.Sort("[Start]")
+        aptitem = aptitem.Restrict(lf_GetRecurrenceWindow())
         Return (From lst In aptitem Where lst.UserProperties(PropertyName).value = Outlooid Select lst.LastModificationTime).Max
     End Function
     Public Shared Function gf_GetRecLastAptlistByMAsreID(ByVal PropertyName As String, ByVal Outlooid As String) As List(Of Outlook.AppointmentItem)
@@ -149,6 +153,7 @@ skipstatement:
         Dim aptitem = lo_Fldr.Items
         aptitem.IncludeRecurrences = True
         aptitem.Sort("[Start]")
+        aptitem = aptitem.Restrict(lf_GetRecurrenceWindow())
         Return (From lst In aptitem Where lst.UserProperties(PropertyName).value = Outlooid Select CType(lst, Outlook.AppointmentItem)).ToList()
     End Function
     ''' <summary>
@@ -182,7 +187,7 @@ skipstatement:
         ' folders. Items placed directly in them are not read.
         For Each lo_Email As Outlook.MAPIFolder In ls_archifolder.Folders
             If lo_Email.DefaultItemType = 0 Then
-                AOOutlookSyncInPrograss.Invoke("checking new emails", ls_archifolder.Items.Count, cnt)
+                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = 0).Count, cnt)
                 cnt += 1
                 For Each rcd As Outlook.MAPIFolder In lo_Email.Folders
                     ' Kept are items with a non-empty OUTLOOKID not yet in outlooksyncid, items
@@ -208,13 +213,12 @@ skipstatement:
         Dim lo_items As Outlook.Items
         Dim cnt As Long = 1
         Dim lo_parent As clsEmailSyncHelper = Nothing
-        ' Restrict needs a date literal. This one is month/day/year without leading zeros and with
-        ' no time, so the filter compares against midnight of syncdate and also keeps items
-        ' changed later that same day.
-        Dim ls_filter As String = "[LastModificationTime] > '" & syncdate.Month.ToString & "/" & syncdate.Day.ToString & "/" & syncdate.Year.ToString & "'"
+        ' Restrict needs a date literal in the user's short date form. It has no time, so the filter
+        ' compares against midnight of syncdate and also keeps items changed later that same day.
+        Dim ls_filter As String = "[LastModificationTime] > '" & syncdate.ToShortDateString() & "'"
         For Each ln_Email As Outlook.MAPIFolder In ls_archifolder.Folders
             If ln_Email.DefaultItemType = 0 Then
-                AOOutlookSyncInPrograss.Invoke("checking new emails", ls_archifolder.Items.Count, cnt)
+                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = 0).Count, cnt)
                 cnt += 1
                 For Each lo_child As Outlook.MAPIFolder In ln_Email.Folders
                     ' Empty child folders are skipped before Restrict. One helper is added per
@@ -258,10 +262,11 @@ skipstatement:
         Dim lo_app As Outlook.Application = gf_OutLookApplication()
         Dim lo_mapi As Outlook.NameSpace = lo_app.GetNamespace("mapi")
         lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
-        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         Dim lo_Items = lo_Fldr.Items
         lo_Items.IncludeRecurrences = True
         lo_Items.Sort("[Start]")
+        lo_Items = lo_Items.Restrict(lf_GetRecurrenceWindow())
         Return (From lst In lo_Items Where lst.UserProperties("MASTEROUTLOOKID") IsNot Nothing AndAlso lst.UserProperties("MASTEROUTLOOKID").Value.ToString = recID Order By lst.Start Select CType(lst, Outlook.AppointmentItem)).DefaultIfEmpty.First()
 
     End Function
@@ -275,15 +280,15 @@ skipstatement:
         Dim lo_app As Outlook.Application = gf_OutLookApplication()
         Dim lo_mapi As Outlook.NameSpace = lo_app.GetNamespace("mapi")
         lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
-        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         Dim lo_Items = lo_Fldr.Items
         lo_Items.IncludeRecurrences = True
         lo_Items.Sort("[Start]")
+        lo_Items = lo_Items.Restrict(lf_GetRecurrenceWindow())
         Dim aptitem As New List(Of Outlook.AppointmentItem)
         If MasteApt.GetRecurrencePattern.NoEndDate Then
-            ' With IncludeRecurrences on, an endless series gives the collection no usable count,
-            ' so this loop ends only through Exit For at the first item starting after enddate.
-            ' That relies on the Sort by Start above.
+            ' The occurrences of an endless series stop at lf_GetRecurrenceWindow, and the loop
+            ' ends at the first item starting after enddate. That relies on the Sort by Start above.
             For i As Integer = 1 To lo_Items.Count
                 If lo_Items.Item(i).EntryID = masterEntryID AndAlso lo_Items.Item(i).Start >= startdate AndAlso lo_Items.Item(i).Start <= enddate Then
                     aptitem.Add(lo_Items.Item(i))
@@ -303,10 +308,11 @@ skipstatement:
         Dim lo_app As Outlook.Application = gf_OutLookApplication()
         Dim lo_mapi As Outlook.NameSpace = lo_app.GetNamespace("mapi")
         lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
-        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         Dim lo_Items = lo_Fldr.Items
         lo_Items.IncludeRecurrences = True
         lo_Items.Sort("[Start]")
+        lo_Items = lo_Items.Restrict(lf_GetRecurrenceWindow())
         ' Occurrences whose eventRecurrenceid equals rec_id, earliest first. The result is an
         ' empty list when none match.
         Dim ao_list As List(Of Outlook.AppointmentItem) = (From lst In lo_Items Where lst.UserProperties("eventRecurrenceid") IsNot Nothing AndAlso lst.UserProperties("eventRecurrenceid").Value = rec_id Order By lst.Start Select CType(lst, Outlook.AppointmentItem)).ToList()
@@ -317,7 +323,7 @@ skipstatement:
         Dim lo_app As Outlook.Application = gf_OutLookApplication()
         Dim lo_mapi As Outlook.NameSpace = lo_app.GetNamespace("mapi")
         lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
-        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks)
+        If lo_Fldr Is Nothing Then lo_Fldr = lo_mapi.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar)
         ' AndAlso binds tighter than OrElse. This keeps items with no OUTLOOKID, plus items that
         ' lack Type and whose EntryID is in Outlooksycnid.
         Return (From lst In lo_Fldr.Items Where lst.UserProperties("OUTLOOKID") Is Nothing OrElse lst.UserProperties("Type") Is Nothing AndAlso Outlooksycnid.Contains(lst.EntryID) Order By lst.Start Select CType(lst, Outlook.AppointmentItem)).ToList
@@ -326,10 +332,9 @@ skipstatement:
         Dim ls_archifolder As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olAppointmentItem)
         Dim ll_temp As New List(Of Outlook.AppointmentItem)
         For Each apt As Outlook.AppointmentItem In ls_archifolder.Items
-            ' ls_id is one string and Contains is a substring test. With ls_id "12,130", an
-            ' ArchiID of "13" counts as present and is left out. Appointments without ArchiID are
+            ' ls_id lists the ids joined by ",", e.g. "12,130". Appointments without ArchiID are
             ' never returned.
-            If Not apt.UserProperties("ArchiID") Is Nothing AndAlso Not ls_id.Contains(apt.UserProperties("ArchiID").Value.ToString) Then
+            If Not apt.UserProperties("ArchiID") Is Nothing AndAlso Not ls_id.Split(","c).Contains(apt.UserProperties("ArchiID").Value.ToString) Then
 
                 ll_temp.Add(CType(apt, Outlook.AppointmentItem))
             End If
@@ -352,13 +357,13 @@ skipstatement:
         End If
         ' The dates go into the Restrict filter in their default string form, and both ends are
         ' inclusive.
-        Dim ls_strfilter As String = "([Start] >= '" & ls_start
-        ls_strfilter &= "' And [Start] <= '" & ls_end & "'"
+        Dim ls_strfilter As String = "([StartDate] >= '" & ls_start
+        ls_strfilter &= "' And [StartDate] <= '" & ls_end & "'"
         ls_strfilter &= ")"
         lo_Fldr = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem)
         Dim lo_itms = lo_Fldr.Items
         lo_itms.IncludeRecurrences = True
-        lo_itms.Sort("[Start]")
+        lo_itms.Sort("[StartDate]")
 
         ' Only items flagged as recurring are kept.
         Return (From lst In CType(lo_itms.Restrict(ls_strfilter), Outlook.Items) Where lst.IsRecurring Select CType(lst, Outlook.TaskItem)).ToList
@@ -416,15 +421,13 @@ skipstatement:
                     .MobileTelephoneNumber = la_contactaddress.Value.ls_Cellur
                     .Email1Address = la_contactaddress.Value.ls_Email
                     .Title = la_contactaddress.Value.ls_Title
-                    .Body = comments
-                    ' ArchiID is only stamped inside the address branch. A contact created without
-                    ' an address carries none, and lookups by ArchiID will not find it. The third
-                    ' argument False keeps the property out of the folder's fields.
-                    With .UserProperties.Add("ArchiID", Outlook.OlUserPropertyType.olText, False)
-                        .Value = contact_id
-                    End With
 
                 End If
+                .Body = comments
+                ' The third argument False keeps the property out of the folder's fields.
+                With .UserProperties.Add("ArchiID", Outlook.OlUserPropertyType.olText, False)
+                    .Value = contact_id
+                End With
 
 
             End With
@@ -433,7 +436,7 @@ skipstatement:
             new_contact.Save()
             Dim ao_fldr As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olContactItem)
             If Not ao_fldr Is Nothing Then
-                new_contact.Move(ao_fldr)
+                new_contact = new_contact.Move(ao_fldr)
             End If
             Return new_contact.EntryID
         Catch ex As ExecutionEngineException
@@ -443,7 +446,7 @@ skipstatement:
     End Function
     ''' <summary>
     ''' Sets the same fields as gf_CreateContact, except that the mobile number and ArchiID are left
-    ''' untouched. As on creation, Body is only replaced when an address is passed.
+    ''' untouched. As on creation, Body is replaced with or without an address.
     ''' </summary>
     Public Shared Sub gf_UpdateContact(ByRef _contact As Outlook.ContactItem, ByVal contact_id As Integer, ByVal first_name As String, ByVal middle_initial As String, ByVal last_name As String, ByVal name_suffix As String, _
                                     ByVal company_name As String, ByVal job_title As String, _
@@ -472,8 +475,8 @@ skipstatement:
                     .BusinessTelephoneNumber = la_contactaddress.Value.ls_PhoneNO
                     .Email1Address = la_contactaddress.Value.ls_Email
                     .Title = la_contactaddress.Value.ls_Title
-                    .Body = comments
                 End If
+                .Body = comments
 
             End With
             _contact.Save()
@@ -698,7 +701,7 @@ skipstatement:
                 Return ao_mail
             End If
         Next
-        Return ao_mail
+        Return Nothing
 
 
     End Function
@@ -709,7 +712,7 @@ skipstatement:
         Dim ao_fld As Outlook.MAPIFolder = gf_GetArchiFolder(Outlook.OlItemType.olTaskItem)
         ao_Items = Nothing
         If ao_fld Is Nothing Then
-            ao_Items = ao_Ns.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderCalendar).Items
+            ao_Items = ao_Ns.GetDefaultFolder(Outlook.OlDefaultFolders.olFolderTasks).Items
         Else
 
             ao_Items = ao_fld.Items
