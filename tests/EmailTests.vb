@@ -68,10 +68,42 @@ Public Class EmailTests
     End Sub
 
     <Fact>
-    Public Sub SyncStoresMailsOfAContactAndAProjectWithTheirAttachmentsOnce()
-        Exec("update user_sync_options set flag_upload_attachment_on_server=1")
+    Public Sub SyncStoresEveryMailOfAFolderOfMoreThan255()
+        Dim doe As Outlook.MAPIFolder = StoreFolder(Store(), "ArchiOffice\Contact eMails\Doe, John")
+        For i = 1 To 256
+            Dim mail As Outlook.MailItem = doe.Items.Add(Outlook.OlItemType.olMailItem)
+            mail.Subject = "Note " & i
+            mail.Save()
+        Next
+
+        Run(Sub() clsEmail.gf_SyncEmail())
+
+        Assert.Empty(Errors)
+        Assert.Equal(256, Count("email", "email_subject like 'Note %'"))
+    End Sub
+
+    <Fact>
+    Public Sub SyncTakesTheMailsChangedSinceTheLastSyncInADayFirstLocale()
         DropMail("ArchiOffice\Contact eMails\Doe, John", "Drawings")
+        ' Changed in June; the last sync was on January 12.
+        File.WriteAllText(StoreFile, Text.RegularExpressions.Regex.Replace(File.ReadAllText(StoreFile), "<LastModificationTime>[^<]*", "<LastModificationTime>2026-06-01T10:00:00"))
+        Exec("update user_sync_options set last_sync_emails='2026-01-12 10:00:00'")
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Run(Sub() clsEmail.gf_SyncEmail())
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+
+        Assert.Equal(1, Count("email", "email_subject='Drawings'"))
+    End Sub
+
+    <Fact>
+    Public Sub SyncStoresMailsOfAProjectAndAContactWithTheirAttachmentsOnce()
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1")
         DropMail("ArchiOffice\Project eMails\P-200: Tower", "Facade")
+        DropMail("ArchiOffice\Contact eMails\Doe, John", "Drawings")
 
         Run(Sub() clsEmail.gf_SyncEmail())
         Run(Sub() clsEmail.gf_SyncEmail())
@@ -82,6 +114,8 @@ Public Class EmailTests
         Assert.Equal({1, 1}, {drawings.Rows.Count, facade.Rows.Count})
         Assert.Equal(1, Count("document_contact", "document_id='" & drawings.Rows(0)("document_id").ToString() & "' and contact_id='" & John.ToString() & "'"))
         Assert.Equal(1, Count("document_project", "document_id='" & facade.Rows(0)("document_id").ToString() & "' and project_id='" & Tower.ToString() & "'"))
+        ' The contact's mail, synced after the project's, is not filed in the project's folder.
+        Assert.Equal(0, Count("document", "document_id='" & drawings.Rows(0)("document_id").ToString() & "' and file_storage_structure || clc_project_folder <> ''"))
         Assert.Equal(2, Count("email_attachment"))
         Assert.Equal(2, Count("document", "is_attachment=1"))
         For Each mail In {drawings, facade}
@@ -96,6 +130,10 @@ Public Class EmailTests
         Environment.SetEnvironmentVariable("appdata", Folder)
         Directory.CreateDirectory(Path.Combine(Folder, "Microsoft", "Signatures"))
         File.WriteAllText(Path.Combine(Folder, "Microsoft", "Signatures", "ArchiOffice.htm"), "<b>Ann Archer</b>")
+        ' A file the main application downloaded for the mail is attached, not uploaded again.
+        Exec("update user_sync_options set flag_upload_attachment_on_server=1")
+        Directory.CreateDirectory(Path.Combine(Uploads, "DownloadedFiles"))
+        File.WriteAllText(Path.Combine(Uploads, "DownloadedFiles", "plan.pdf"), "plan")
         Dim folders() As String = {"Contact eMails\Doe, John", "Company eMails\Acme Corp", "Project eMails\P-200: Tower"}
         For i = 0 To 2
             Dim shown As String = Nothing
@@ -113,6 +151,7 @@ Public Class EmailTests
             AsUser(Sub(item) shown = item.Subject, "Yes", Sub() Run(Sub() clsEmail.gf_ViewEmailDetail(Emails(i))))
             Assert.Equal("Subject " & i & " from Outlook", shown)
         Next
+        Assert.Equal(0, Count("email_attachment"))
         Assert.Empty(Errors)
     End Sub
 End Class

@@ -214,6 +214,7 @@ EndFunction:
             End If
 
             lf_SetObjectProperties(_newEmail, "EmailContacts", ls_Recip)
+            li_EmailDocID = Guid.Empty
             If Not String.IsNullOrEmpty(lo_MailDetail("document_id").ToString) Then
                 Guid.TryParse(lo_MailDetail("document_id").ToString, li_EmailDocID)
             End If
@@ -224,7 +225,7 @@ EndFunction:
             End If
 
         Catch ex As System.Exception
-
+            OnAOOutlookErrorEvnt.Invoke("lf_CreateNewMail", New AOOutlookErrArgs(ex.ToString))
         End Try
         Return _newEmail
 
@@ -543,7 +544,7 @@ EndFunction:
             Dim lsEmailFolder As String = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location) & "\EmailAttachments\DownloadedFiles"
             Dim files As String() = Nothing
             If Directory.Exists(lsEmailFolder) Then
-                files = Directory.GetFiles(lsEmailFolder)
+                files = Directory.GetFiles(lsEmailFolder).Select(AddressOf Path.GetFileName).ToArray()
             End If
 
 
@@ -585,6 +586,7 @@ EndFunction:
                                                 GlobalUserID, GlobalUserID, Date.Now, GlobalOlClientID, lica_doc_id, attach.FileName, "F9K-A050203-0-" & filecounter.ToString & "." & file_extension, attach.FileName)
 
                 attach.SaveAsFile(attachTarget)
+                filecounter += 1
 
 
             Next
@@ -665,6 +667,9 @@ EndFunction:
                 projectname = String.Empty
                 li_contactIDs = Nothing
                 projectnumber = String.Empty
+                ls_filestorage = String.Empty
+                lsProjectFolder = String.Empty
+                AO_emails = Nothing
                 ls_Outlookid = String.Empty
                 li_parentfolder = li_emailFolder.BaseFolder
                 li_contactIDs = New List(Of String)
@@ -789,6 +794,8 @@ EndFunction:
                             lf_AddNewEmailToAO(defaultcontactid, lifolderID, isProjectMail, parentid, li_projectId, projectname, projectnumber, li_projectName, ls_filestorage, lsProjectFolder, lomail, li_contactIDs, li_emailFolder.EmailParentFolder, contactID)
 
                         Catch ex As System.Exception
+                            OnAOOutlookErrorEvnt.Invoke("gf_SyncMail", New AOOutlookErrArgs(ex.ToString))
+                            AreAllEmailsSynced = False
                         End Try
 
                     Next
@@ -821,7 +828,7 @@ EndFunction:
         Dim emailId As Guid
 
         Dim emailExistCounter As Int32 = 0
-        Dim counter As Byte = 1
+        Dim counter As Integer = 1
         Dim li_contact As Microsoft.Office.Interop.Outlook.MailItem
 
         For Each lo_contact As Object In listOfeamil
