@@ -144,14 +144,16 @@ Public Class ToolTests
 
     <Fact>
     Public Sub WithoutArgumentsItShowsTheVersionAndANewerUpdateFirst()
-        Dim list As Func(Of Integer, String) = Function(build) String.Join(vbCrLf, {"Major", "1", "Minor", "0", "Build", build.ToString(), "URL", "", "Base64", "0", "Base32", "0", "BuildNum", "", "Notes", "", "LogURL", "http://updates.example/log.htm", "Notes1", "Faster contact sync", "Notes2", "", "Notes3", "", ""})
-        UpdateList = list(1)
+        Dim list As Func(Of Integer, Integer, String) = Function(major, build) String.Join(vbCrLf, {"Major", major.ToString(), "Minor", "0", "Build", build.ToString(), "URL", "", "Base64", "0", "Base32", "0", "BuildNum", "", "Notes", "", "LogURL", "http://updates.example/log.htm", "Notes1", "Faster contact sync", "Notes2", "", "Notes3", "", ""})
+        UpdateList = list(1, 1)
         Dim shown As List(Of String) = Start()
         Assert.Equal(2, shown.Count)
         Assert.Contains("Faster contact sync", shown(0))
         Assert.Contains(Requests, Function(r) r.StartsWith("GET http://updates.example/UserService/AOQutlook2016Updates.txt"))
 
-        UpdateList = list(0)
+        UpdateList = list(2, 0)
+        Assert.Contains("Upgrade Version available = 2.0.0", Start()(0))
+        UpdateList = list(1, 0)
         Assert.Equal(1, Start().Count)
     End Sub
 

@@ -240,11 +240,11 @@ Module MainModule
 
     Public Sub lf_AOOutlookSyncPrograssBar(ByVal message As String, ByVal totalRecordToSync As Integer, ByVal CurrentRecordNo As Integer) Handles AOOUtlookSyncPrograss.OnAOOutlookSyncPrograss
         On Error Resume Next
-        If Not gb_FormIsInDialog Then
+        If Not gb_FormIsInDialog AndAlso Not gf_SyncPrograssForm.Visible Then
             gf_SyncPrograssForm.Show()
             gf_SyncPrograssForm.ControlBox = True
             gf_SyncPrograssForm.MinimizeBox = True
-            gf_SyncPrograssForm.Icon = New Icon("Synchronize-icon.ico")
+            gf_SyncPrograssForm.Icon = New Icon(Path.Combine(AppPath, "Synchronize-icon.ico"))
             gf_SyncPrograssForm.ShowIcon = True
         End If
         gf_SyncPrograssForm.Text = gs_AppName + " Outlook Sync Tool Progress"
@@ -385,6 +385,7 @@ repeatIt:
         Dim CopyResult As Long, element() As String
         Dim strMajor, strMinor, strBuild, strURL, strBase64, strBase32, strBuildNum, strNotes, strLogURL, strNotes1, strNotes2, strNotes3 As String
         Dim CurrMajor, CurrMinor, CurrBuild As String
+        Dim lo_UpdateVersion As Version = Nothing
 
         strMajor = ""
         strMinor = ""
@@ -419,10 +420,12 @@ repeatIt:
         CurrMinor = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location()).FileMinorPart
         CurrBuild = FileVersionInfo.GetVersionInfo(Assembly.GetExecutingAssembly().Location()).FileBuildPart
 
-        If CInt(strMajor) >= CInt(CurrMajor) And CInt(strMinor) >= CInt(CurrMinor) And CInt(strBuild) > CInt(CurrBuild) Then
+        If Version.TryParse(strMajor & "." & strMinor & "." & strBuild, lo_UpdateVersion) AndAlso lo_UpdateVersion > New Version(CurrMajor & "." & CurrMinor & "." & CurrBuild) Then
             If strBase64 <> "1" Then
                 dirUpdate = ""
-                If Not MessageOnly Then
+                ' The program is downloaded and offered to run only when HTTPS brings it from the
+                ' update server; otherwise the update is announced as at start.
+                If Not MessageOnly AndAlso strURL.StartsWith("https://updates.example/", StringComparison.OrdinalIgnoreCase) Then
                     If b_Shell = True Then
                         CopyResult = CopyFile(gs_AutoUpdateFolder & "\AOEOOLUpdate.exe", My.Application.Info.DirectoryPath & "\AOEOOLUpdate.exe", 0)
                         If gs_AutoUpdateFolder.Equals(My.Application.Info.DirectoryPath) Then
@@ -604,11 +607,11 @@ CnclDownload:
 
                 ioStream.Close()
                 fileStream.Close()
-                pro.Close()
+                If pro IsNot Nothing Then pro.Close()
                 pro = Nothing
                 strReturn = "Done"
             Else
-                Dim sr As New System.IO.StreamReader(WebRe.GetResponseStream, System.Text.Encoding.UTF7)
+                Dim sr As New System.IO.StreamReader(WebRe.GetResponseStream, System.Text.Encoding.UTF8)
                 strReturn = sr.ReadToEnd
                 sr.Close()
             End If
