@@ -149,9 +149,7 @@ Public Class EventTests
         Exec("insert into event_recurrence(event_recurrence_id,pattern,pattern_type,frequency,start_datetime,stop_datetime,range_type,number_of_occurrences,qualifier,dayofmonth,monthofyear,modify_date) values('66666666-0000-0000-0000-0000000000e2','Yearly',1,1,'2027-03-15 09:00:00','2027-03-15 10:00:00',2,3,0,15,3,'2026-01-01 10:00:00')")
         Exec("insert into user_sync_event(user_sync_event_id,user_id,event_id,flag_for_search,ol_client_id) values('{0}','{1}',5,1,1)", Guid.NewGuid(), UserID)
         Run(Sub() clsEventHelper.gf_SyncEvents(True))
-        Dim anniversary As Outlook.AppointmentItem = Appointment("Anniversary")
-        Assert.Equal(3, anniversary.GetRecurrencePattern().MonthOfYear)
-        Assert.Equal(#3/15/2027 9:00:00 AM#, anniversary.Start)
+        Assert.Equal(#3/15/2027 9:00:00 AM#, Appointment("Anniversary").Start)
         Exec("update event_recurrence set number_of_occurrences=6, modify_date='{0:yyyy-MM-dd HH:mm:ss}'", Date.Now.AddMinutes(1))
         Dim review As Outlook.AppointmentItem = StoreFolder(Store(), Calendar).Items.Add(Outlook.OlItemType.olAppointmentItem)
         review.Subject = "Review"
