@@ -44,7 +44,7 @@ Module MainModule
             clsAOGeneral.Register(AddressOf ErrorLog)
             clsAOGeneral.RegisterForSyncPrograss(AddressOf lf_AOOutlookSyncPrograssBar)
             clsAOGeneral.gb_ShowLogErrMsg = True
-            Dim ls_type As Outlook.OlItemType = 4
+            Dim ls_type As Outlook.OlItemType = Outlook.OlItemType.olJournalItem
             Dim lo_op As Operation = Operation.TransferFromArchiToOutlook
             Dim li_id As String = String.Empty
             Dim userid As Guid = Guid.Empty
@@ -55,11 +55,11 @@ Module MainModule
                 Select Case lcount
                     Case 0
                         If ls_arg(0).ToUpper = "CONTACT" Then
-                            ls_type = 2
+                            ls_type = Outlook.OlItemType.olContactItem
                         ElseIf ls_arg(0).ToUpper = "EVENT" Then
-                            ls_type = 1
+                            ls_type = Outlook.OlItemType.olAppointmentItem
                         ElseIf ls_arg(0).ToUpper = "EMAIL" Then
-                            ls_type = 0
+                            ls_type = Outlook.OlItemType.olMailItem
                         End If
                         sklistType = ls_arg(0).ToUpper
                     Case 1
@@ -152,11 +152,11 @@ Module MainModule
 
                     For Each selectedtype As String In sklistType.Split(New Char() {";"c})
                         If selectedtype.ToUpper = "CONTACT" Then
-                            ls_type = 2
+                            ls_type = Outlook.OlItemType.olContactItem
                         ElseIf selectedtype.ToUpper = "EVENT" Then
-                            ls_type = 1
+                            ls_type = Outlook.OlItemType.olAppointmentItem
                         ElseIf selectedtype.ToUpper = "EMAIL" Then
-                            ls_type = 0
+                            ls_type = Outlook.OlItemType.olMailItem
                         End If
                         Run(ls_type, lo_op, li_id, userid, TwoWaySync)
                     Next
@@ -500,7 +500,7 @@ repeatIt:
             If response.StatusCode = HttpStatusCode.OK Then
                 Return True
             End If
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             Return False
         End Try
     End Function
@@ -653,9 +653,9 @@ CnclDownload:
             Dim regHandle As Microsoft.Win32.RegistryKey = Registry.CurrentUser.CreateSubKey(strRoot)
             strKeyName = Trim(KeyName)
             strKeyValue = Trim(CType(KeyValue, String))
-            regHandle.SetValue(strKeyName, CType(strKeyValue, Object))
+            regHandle.SetValue(strKeyName, strKeyValue)
             regHandle.Close()
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             Exit Sub
         End Try
 
