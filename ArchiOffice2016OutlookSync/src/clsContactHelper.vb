@@ -10,14 +10,14 @@ Public Class clsContactHelper
                 ' Display(True) opens the contact modally and blocks until the user closes it.
                 go_ContactItem.Display(True)
             Else
-                MessageBox.Show("Info! This contact has not yet been added to outlook." + Chr(13) + Chr(10) + _
+                MessageBox.Show("Info! This contact has not yet been added to outlook." + vbCrLf + _
                      " Please  make sure the contact is added to outlook before attempting to view the contact", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly, False)
             End If
         Catch ex As System.Runtime.InteropServices.COMException
             ' This one COM error code gets the same not-yet-added message as a missing
             ' contact. Every other COM error goes to the error event.
             If (ex.ErrorCode = -2147221233) Then
-                MessageBox.Show("Info! This contact has not yet been added to outlook." + Chr(13) + Chr(10) + _
+                MessageBox.Show("Info! This contact has not yet been added to outlook." + vbCrLf + _
                      " Please  make sure the contact is added to outlook before attempting to view the contact", gs_MessageBoxTitle, MessageBoxButtons.OKCancel, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button1, MessageBoxOptions.DefaultDesktopOnly, False)
             Else
                 OnAOOutlookErrorEvnt.Invoke("gf_TransferOrViewContact", New AOOutlookErrArgs(ex.ToString()))
@@ -391,10 +391,10 @@ Public Class clsContactHelper
                 Select Case (communicationTab.ItemImage)
                     ' Codes 6 and 7 both go to the mobile number. Codes not listed in this
                     ' Select Case are left as they are.
-                    Case 6, 7
+                    Case 6, gCommunicationType.Mobile
                         .MobileTelephoneNumber = lf_GetMergeVale(communicationTab.description, .MobileTelephoneNumber, lo_RecordPriority)
                         communicationTab.description = .MobileTelephoneNumber
-                    Case 2 'Email
+                    Case gCommunicationType.Email
                         If lastOutlookEmailCounter = 1 Then
                             .Email1Address = lf_GetMergeVale(communicationTab.description, .Email1Address, lo_RecordPriority)
                             communicationTab.description = .Email1Address
@@ -406,10 +406,10 @@ Public Class clsContactHelper
                             communicationTab.description = .Email3Address
                         End If
                         lastOutlookEmailCounter += 1
-                    Case 4 'Fax
+                    Case gCommunicationType.Fax
                         .BusinessFaxNumber = lf_GetMergeVale(communicationTab.description, .BusinessFaxNumber, lo_RecordPriority)
                         communicationTab.description = .BusinessFaxNumber
-                    Case 5 'Call
+                    Case gCommunicationType.Home 'Call
 
                         If lastOutlookCallCounter = 1 Then
                             .HomeTelephoneNumber = lf_GetMergeVale(communicationTab.description, .HomeTelephoneNumber, lo_RecordPriority)
@@ -419,10 +419,10 @@ Public Class clsContactHelper
                             communicationTab.description = .Home2TelephoneNumber
                         End If
                         lastOutlookCallCounter += 1
-                    Case 9 'Pager
+                    Case gCommunicationType.Pager
                         .PagerNumber = lf_GetMergeVale(communicationTab.description, .PagerNumber, lo_RecordPriority)
                         communicationTab.description = .PagerNumber
-                    Case 10 'Other
+                    Case gCommunicationType.Other
                         ' The callback, company main and other numbers, in the order
                         ' gf_GetBusinessCommunication reads them as code 10.
                         If lastOutlookOtherCounter = 1 Then
@@ -436,11 +436,11 @@ Public Class clsContactHelper
                             communicationTab.description = .OtherTelephoneNumber
                         End If
                         lastOutlookOtherCounter += 1
-                    Case 12 'Web
+                    Case gCommunicationType.Web
                         .BusinessHomePage = lf_GetMergeVale(communicationTab.description, .BusinessHomePage, lo_RecordPriority)
                         communicationTab.description = .BusinessHomePage
 
-                    Case 13 'Telephone 
+                    Case gCommunicationType.Telephone
                         .BusinessTelephoneNumber = lf_GetMergeVale(communicationTab.description, .BusinessTelephoneNumber, lo_RecordPriority)
                         communicationTab.description = .BusinessTelephoneNumber
                 End Select
@@ -522,23 +522,23 @@ Public Class clsContactHelper
     Public Shared Function gf_GetBusinessCommunication(ByVal contact_id As System.Guid, ByVal address_id As System.Guid, ByVal outlookcontact As Outlook.ContactItem) As List(Of Communication)
         Dim communications As List(Of Communication) = New List(Of Communication)
         With outlookcontact
-            communications.Add(New Communication(contact_id, address_id, 7, .MobileTelephoneNumber)) 'Mobile 
-            communications.Add(New Communication(contact_id, address_id, 2, .Email1Address)) 'Email
-            communications.Add(New Communication(contact_id, address_id, 2, .Email2Address)) 'Email
-            communications.Add(New Communication(contact_id, address_id, 2, .Email3Address)) 'Email
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Mobile, .MobileTelephoneNumber))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Email, .Email1Address))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Email, .Email2Address))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Email, .Email3Address))
 
-            communications.Add(New Communication(contact_id, address_id, 4, .BusinessFaxNumber)) 'Fax
-            communications.Add(New Communication(contact_id, address_id, 9, .PagerNumber)) 'Pager
-            communications.Add(New Communication(contact_id, address_id, 13, .BusinessTelephoneNumber)) 'business 1
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Fax, .BusinessFaxNumber))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Pager, .PagerNumber))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Telephone, .BusinessTelephoneNumber)) 'business 1
             ' The callback, company main and other numbers all use code 10.
-            communications.Add(New Communication(contact_id, address_id, 10, .CallbackTelephoneNumber)) 'Other
-            communications.Add(New Communication(contact_id, address_id, 10, .CompanyMainTelephoneNumber)) 'Company 
-            communications.Add(New Communication(contact_id, address_id, 12, .BusinessHomePage)) 'Web Site
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Other, .CallbackTelephoneNumber))
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Other, .CompanyMainTelephoneNumber)) 'Company 
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Web, .BusinessHomePage)) 'Web Site
 
-            communications.Add(New Communication(contact_id, address_id, 5, .HomeTelephoneNumber)) 'Home 1
-            communications.Add(New Communication(contact_id, address_id, 5, .Home2TelephoneNumber)) 'Home 2
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Home, .HomeTelephoneNumber)) 'Home 1
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Home, .Home2TelephoneNumber)) 'Home 2
 
-            communications.Add(New Communication(contact_id, address_id, 10, .OtherTelephoneNumber)) 'Other 
+            communications.Add(New Communication(contact_id, address_id, gCommunicationType.Other, .OtherTelephoneNumber))
         End With
         Return communications
     End Function
@@ -581,9 +581,9 @@ Public Class clsContactHelper
             Address.modify_date = outlookcontact.LastModificationTime
             Address.contact_id = contact_id
             ' Home gets only three communications: fax, phone and personal web page.
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 4, .HomeFaxNumber)) 'Fax
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 5, .HomeTelephoneNumber)) 'Home
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 12, .PersonalHomePage)) 'Web Site
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, gCommunicationType.Fax, .HomeFaxNumber))
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, gCommunicationType.Home, .HomeTelephoneNumber))
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, gCommunicationType.Web, .PersonalHomePage)) 'Web Site
 
         End With
 
@@ -622,8 +622,8 @@ Public Class clsContactHelper
             Address.create_date = outlookcontact.CreationTime
             Address.modify_date = outlookcontact.LastModificationTime
             ' Other gets only two communications: fax and phone.
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 4, .OtherFaxNumber)) 'Fax
-            Address.Communication.Add(New Communication(contact_id, Address.address_id, 10, .OtherTelephoneNumber)) 'Other
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, gCommunicationType.Fax, .OtherFaxNumber))
+            Address.Communication.Add(New Communication(contact_id, Address.address_id, gCommunicationType.Other, .OtherTelephoneNumber))
 
         End With
         Return Address

@@ -485,19 +485,19 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                     If String.IsNullOrEmpty(array.GetValue(i)) Then Continue For
                     Select Case array.GetValue(i)
                         Case 0
-                            aptAoDayValue += 1
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olSunday
                         Case 1
-                            aptAoDayValue += 2
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olMonday
                         Case 2
-                            aptAoDayValue += 4
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olTuesday
                         Case 3
-                            aptAoDayValue += 8
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olWednesday
                         Case 4
-                            aptAoDayValue += 16
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olThursday
                         Case 5
-                            aptAoDayValue += 32
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olFriday
                         Case 6
-                            aptAoDayValue += 64
+                            aptAoDayValue += Outlook.OlDaysOfWeek.olSaturday
                         Case 7
                             aptAoDayValue += 127
                         Case 8
@@ -834,25 +834,25 @@ Public Class clsEventHelper : Inherits clsAOGeneral
     ''' </summary>
     Private Shared Function lf_GetAoDayValue(ByVal daysofweek As OlDaysOfWeek) As Short
         Select Case daysofweek
-            Case = 1
+            Case = OlDaysOfWeek.olSunday
                 Return 0
 
-            Case = 2
+            Case = OlDaysOfWeek.olMonday
                 Return 1
 
-            Case = 4
+            Case = OlDaysOfWeek.olTuesday
                 Return 2
 
-            Case = 8
+            Case = OlDaysOfWeek.olWednesday
                 Return 3
 
-            Case = 16
+            Case = OlDaysOfWeek.olThursday
                 Return 4
 
-            Case = 32
+            Case = OlDaysOfWeek.olFriday
                 Return 5
 
-            Case = 64
+            Case = OlDaysOfWeek.olSaturday
                 Return 6
 
 

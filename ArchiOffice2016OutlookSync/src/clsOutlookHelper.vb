@@ -27,8 +27,8 @@ Public Class clsOutlookHelper
                 If lo_Fldr Is Nothing Then Return Nothing
                 Dim alloutlookids As New List(Of String)
                 For Each lo_Email As Outlook.MAPIFolder In lo_Fldr.Folders
-                    ' 0 is olMailItem, so subfolders of other item types are skipped.
-                    If lo_Email.DefaultItemType = 0 Then
+                    ' Subfolders of other item types are skipped.
+                    If lo_Email.DefaultItemType = Outlook.OlItemType.olMailItem Then
                         For Each rcd As Outlook.MAPIFolder In lo_Email.Folders
                             ' Items without OUTLOOKID are skipped, and an OUTLOOKID with no value
                             ' becomes an empty string.
@@ -69,7 +69,7 @@ Public Class clsOutlookHelper
                 If lo_Fldr Is Nothing Then Return Nothing
                 Dim lo_object
                 For Each lo_Email As Outlook.MAPIFolder In lo_Fldr.Folders
-                    If lo_Email.DefaultItemType = 0 Then
+                    If lo_Email.DefaultItemType = Outlook.OlItemType.olMailItem Then
                         For Each rcd As Outlook.MAPIFolder In lo_Email.Folders
                             ' DefaultIfEmpty.First yields Nothing when no item in this child
                             ' folder matches.
@@ -186,8 +186,8 @@ skipstatement:
         ' Only mail-type first-level subfolders are searched, and only the items of their child
         ' folders. Items placed directly in them are not read.
         For Each lo_Email As Outlook.MAPIFolder In ls_archifolder.Folders
-            If lo_Email.DefaultItemType = 0 Then
-                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = 0).Count, cnt)
+            If lo_Email.DefaultItemType = Outlook.OlItemType.olMailItem Then
+                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = Outlook.OlItemType.olMailItem).Count, cnt)
                 cnt += 1
                 For Each rcd As Outlook.MAPIFolder In lo_Email.Folders
                     ' Kept are items with a non-empty OUTLOOKID not yet in outlooksyncid, items
@@ -217,8 +217,8 @@ skipstatement:
         ' compares against midnight of syncdate and also keeps items changed later that same day.
         Dim ls_filter As String = "[LastModificationTime] > '" & syncdate.ToShortDateString() & "'"
         For Each ln_Email As Outlook.MAPIFolder In ls_archifolder.Folders
-            If ln_Email.DefaultItemType = 0 Then
-                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = 0).Count, cnt)
+            If ln_Email.DefaultItemType = Outlook.OlItemType.olMailItem Then
+                AOOutlookSyncInPrograss.Invoke("checking new emails", (From lo_Fldr As Outlook.MAPIFolder In ls_archifolder.Folders Where lo_Fldr.DefaultItemType = Outlook.OlItemType.olMailItem).Count, cnt)
                 cnt += 1
                 For Each lo_child As Outlook.MAPIFolder In ln_Email.Folders
                     ' Empty child folders are skipped before Restrict. One helper is added per
