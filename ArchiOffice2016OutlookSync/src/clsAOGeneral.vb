@@ -365,7 +365,6 @@ Public Class clsAOGeneral
         Dim lo_newFolder As Outlook.MAPIFolder = Nothing
         Dim lo_Folders As Outlook.Folders = gf_OutLookApplication().GetNamespace("MAPI").Folders
         Dim lofirstFolder As Outlook.MAPIFolder = Nothing
-        lofirstFolder = Nothing
         For Each of_Folder As Outlook.MAPIFolder In lo_Folders
             If of_Folder.Name = gs_OutlookBaseFolderName Then
                 ' DefaultIfEmpty().First yields Nothing when no subfolder has the name, which lets
@@ -955,7 +954,6 @@ Public Class clsAOGeneral
         Dim ls_temptype As Type
         ls_temptype = _Objtype.GetType()
 
-        Dim ls_prop() As PropertyInfo = ls_temptype.GetProperties()
         Dim ls_prpName As String
 
         Dim ls_objprop As PropertyInfo

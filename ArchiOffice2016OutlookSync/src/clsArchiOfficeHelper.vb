@@ -784,7 +784,7 @@ Public Class clsArchiOfficeHelper
             End With
             cmd.Parameters.Add(New OleDbParameter).Value = lf_GetFieldValue(ls_comments, 2990)
             cmd.Parameters.Add(New OleDbParameter).Value = lf_GetFieldValue(ls_primarycom)
-            cmd.Parameters.Add(New OleDbParameter).Value = Convert.ToDateTime(ld_lastmodificationdate)
+            cmd.Parameters.Add(New OleDbParameter).Value = ld_lastmodificationdate
             cmd.Parameters.Add(New OleDbParameter).Value = ls_contact_id
             cmd.ExecuteNonQuery()
         End If
@@ -956,12 +956,10 @@ Public Class clsArchiOfficeHelper
             Dim cmd As OleDbCommand
             Dim address1 As String
             Dim address2 As String
-            Dim ls_for_loop As String
             Try
-                ls_for_loop = ls_address1
-                If ls_for_loop.Contains(vbCr) Then
-                    address1 = ls_for_loop.Substring(0, ls_for_loop.IndexOf(vbCr))
-                    address2 = ls_for_loop.Substring(ls_for_loop.IndexOf(vbCr))
+                If ls_address1.Contains(vbCr) Then
+                    address1 = ls_address1.Substring(0, ls_address1.IndexOf(vbCr))
+                    address2 = ls_address1.Substring(ls_address1.IndexOf(vbCr))
 
                 Else
                     address1 = ls_address1
@@ -1628,7 +1626,7 @@ Public Class clsArchiOfficeHelper
                     .Parameters.Add(New OleDbParameter).Value = duration
                 End If
                 .CommandType = CommandType.Text
-                .CommandText = " SET IDENTITY_INSERT event ON " & Environment.NewLine.ToString & .CommandText & Environment.NewLine.ToString & " SET IDENTITY_INSERT event OFF "
+                .CommandText = " SET IDENTITY_INSERT event ON " & Environment.NewLine & .CommandText & Environment.NewLine & " SET IDENTITY_INSERT event OFF "
                 .Transaction = Nothing
                 .Parameters.Add(New OleDbParameter).Value = li_event_id
                 .Parameters.Add(New OleDbParameter).Value = lf_GetFieldValue(ls_desc, 900)

@@ -352,7 +352,7 @@ Public Class clsContactHelper
 
             ' Outlook holds the street as one value, so the two ArchiOffice lines are joined
             ' with a new line before merging.
-            Dim addresss As String = _addr.address1 + Environment.NewLine.ToString() + _addr.address2
+            Dim addresss As String = _addr.address1 + Environment.NewLine + _addr.address2
             .BusinessAddressStreet = lf_GetMergeVale(addresss, .BusinessAddressStreet, lo_RecordPriority)
             .BusinessAddressCity = lf_GetMergeVale(_addr.city, .BusinessAddressCity, lo_RecordPriority)
             .BusinessAddressCountry = lf_GetMergeVale(_addr.country, .BusinessAddressCountry, lo_RecordPriority)
@@ -655,10 +655,9 @@ Public Class clsContactHelper
         Else
             ' With no sort order, column 2 of the first matching row is returned. When no row
             ' matches, DefaultIfEmpty supplies 0, so the result is "0" rather than Nothing.
-            Dim String1 As String = (From row In lt_communicationDetail _
+            Return (From row In lt_communicationDetail _
                      Where row.Field(Of String)(1).ToUpper() = lo_CommunicationType.ToString().ToUpper() _
                      Select row.Field(Of Integer)(2)).DefaultIfEmpty().First()
-            Return String1
         End If
 
 

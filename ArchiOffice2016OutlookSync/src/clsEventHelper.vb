@@ -680,7 +680,6 @@ Public Class clsEventHelper : Inherits clsAOGeneral
             appita = clsOutlookHelper.gf_GetIndvidaulRecurringAppointmentList(rec_id)
         End If
 
-        Dim i As Integer = appita.Count
         For Each _app In appita
             _app.Delete()
         Next
@@ -878,7 +877,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
         Select Case _app.RecurrenceType
             Case = Outlook.OlRecurrenceType.olRecursDaily
                 pattern = "Daily"
-                If PatternType = 2 Then daysofweek = CInt(6)
+                If PatternType = 2 Then daysofweek = "6"
 
 
             Case = Outlook.OlRecurrenceType.olRecursWeekly
@@ -886,7 +885,7 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                 ' A Monday-to-Friday weekly series with interval 0 is stored as Daily with day
                 ' code 6, the form CreateRecurringAppointment reads back as weekdays.
                 If _app.DayOfWeekMask = (Outlook.OlDaysOfWeek.olMonday Or Outlook.OlDaysOfWeek.olTuesday Or Outlook.OlDaysOfWeek.olWednesday Or Outlook.OlDaysOfWeek.olThursday Or Outlook.OlDaysOfWeek.olFriday) AndAlso _app.Interval = 0 Then
-                    daysofweek = CInt(6)
+                    daysofweek = "6"
                     pattern = "Daily"
                 ElseIf PatternType = 2 Then
                     daysofweek = lf_GetDaysOfWeek(_app.DayOfWeekMask)

@@ -336,7 +336,7 @@ skipstatement:
             ' never returned.
             If Not apt.UserProperties("ArchiID") Is Nothing AndAlso Not ls_id.Split(","c).Contains(apt.UserProperties("ArchiID").Value.ToString) Then
 
-                ll_temp.Add(CType(apt, Outlook.AppointmentItem))
+                ll_temp.Add(apt)
             End If
         Next
         Return ll_temp
@@ -366,7 +366,7 @@ skipstatement:
         lo_itms.Sort("[StartDate]")
 
         ' Only items flagged as recurring are kept.
-        Return (From lst In CType(lo_itms.Restrict(ls_strfilter), Outlook.Items) Where lst.IsRecurring Select CType(lst, Outlook.TaskItem)).ToList
+        Return (From lst In lo_itms.Restrict(ls_strfilter) Where lst.IsRecurring Select CType(lst, Outlook.TaskItem)).ToList
     End Function
     Public Shared Function gf_GetReccuringAppointmentItems(ByVal lo_masterTask As Outlook.AppointmentItem) As List(Of Outlook.AppointmentItem)
         'CRID =50000019
@@ -389,7 +389,7 @@ skipstatement:
 
         ' Every appointment starting inside the window is returned, not only those of this series.
         ' TaskItems are dropped before the cast.
-        Return (From lst In CType(lo_itms.Restrict(ls_strfilter), Outlook.Items) Where Not TypeOf (lst) Is Outlook.TaskItem Select CType(lst, Outlook.AppointmentItem)).ToList
+        Return (From lst In lo_itms.Restrict(ls_strfilter) Where Not TypeOf (lst) Is Outlook.TaskItem Select CType(lst, Outlook.AppointmentItem)).ToList
     End Function
     Public Shared Function gf_CreateContact(ByVal contact_id As Integer, ByVal first_name As String, ByVal middle_initial As String, ByVal last_name As String, ByVal name_suffix As String, _
                                      ByVal company_name As String, ByVal job_title As String, _
