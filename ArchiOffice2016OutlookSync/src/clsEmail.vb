@@ -255,7 +255,7 @@ EndFunction:
 
         Dim outlookInbox As MAPIFolder = gf_GetArchiFolder(OlItemType.olMailItem)
 
-        Dim li_子itens As MAPIFolder
+        Dim li_subfolder As MAPIFolder
 
         Dim ls_Name As String
         Dim EmailFolder As Enm_AOEmailFolder = Enm_AOEmailFolder.General_eMails
@@ -307,7 +307,7 @@ EndFunction:
 
         _contactFolder = Nothing
 
-        li_子itens = Nothing
+        li_subfolder = Nothing
 
         Dim ls_outlookFolderName As String
         Select Case EmailFolder
@@ -323,15 +323,15 @@ EndFunction:
         For Each li_child As MAPIFolder In outlookInbox.Folders
 
             If li_child.Name = ls_outlookFolderName Then
-                li_子itens = li_child
+                li_subfolder = li_child
                 Exit For
             End If
 
 
         Next
 
-        If li_子itens Is Nothing Then
-            li_子itens = outlookInbox.Folders.Add(ls_outlookFolderName, OlDefaultFolders.olFolderInbox)
+        If li_subfolder Is Nothing Then
+            li_subfolder = outlookInbox.Folders.Add(ls_outlookFolderName, OlDefaultFolders.olFolderInbox)
 
         End If
         If String.IsNullOrEmpty(ls_Name) Or EmailFolder = Enm_AOEmailFolder.General_eMails Then
@@ -341,7 +341,7 @@ EndFunction:
 
         Dim icfoldercount As Integer = 0
 
-        For Each li_child As MAPIFolder In li_子itens.Folders
+        For Each li_child As MAPIFolder In li_subfolder.Folders
 
             If li_child.Name = ls_Name Then
 
@@ -363,7 +363,7 @@ EndFunction:
                 ls_Name = ls_Name & "[" & icfoldercount.ToString & "]"
             End If
 
-            _contactFolder = li_子itens.Folders.Add(ls_Name, Type.Missing)
+            _contactFolder = li_subfolder.Folders.Add(ls_Name, Type.Missing)
         End If
 
         EmailFolderPaht = _contactFolder.FolderPath

@@ -474,16 +474,16 @@ Public Class clsEventHelper : Inherits clsAOGeneral
                 ' of NewLine is one only on Windows, where NewLine is CR LF).
                 Dim seperator As Char = vbLf
                 If String.IsNullOrEmpty(aoWeekdays) Then aoWeekdays = "0"
-                Dim array() As String = Split(aoWeekdays, seperator)
+                Dim aoDayCodes() As String = Split(aoWeekdays, seperator)
                 Dim aptAoDayValue As Long = 0
 
                 ' Day codes 0 to 6 add the OlDaysOfWeek bit for Sunday through Saturday; 7 adds
                 ' 127 (all days), 8 adds 62 (Monday to Friday), 9 adds 65 (Saturday and Sunday).
                 ' Codes are summed, so "1", "3", "5" gives 42. A repeated code or a mix such as 7
                 ' with 1 adds the same bit twice.
-                For i As Short = 0 To array.Length - 1
-                    If String.IsNullOrEmpty(array.GetValue(i)) Then Continue For
-                    Select Case array.GetValue(i)
+                For i As Short = 0 To aoDayCodes.Length - 1
+                    If String.IsNullOrEmpty(aoDayCodes.GetValue(i)) Then Continue For
+                    Select Case aoDayCodes.GetValue(i)
                         Case 0
                             aptAoDayValue += Outlook.OlDaysOfWeek.olSunday
                         Case 1
